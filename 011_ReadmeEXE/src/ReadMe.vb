@@ -1,0 +1,31 @@
+Partial Public Class ReadMe
+
+    <STAThread()> _
+    Public Shared Sub Main()
+        Application.Run(New ReadMe)
+    End Sub
+
+    Public Sub New()
+        MyBase.New()
+
+        InitializeComponent()
+
+        'Add any initialization after the InitializeComponent() call
+    End Sub
+
+    Private Sub ReadMe_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+        Dim file As String
+        Dim path As String
+        file = "readme.rtf"
+        Try
+            path = Application.ExecutablePath
+            ' Keeps the trailing backslash, so the file name appends directly.
+            path = path.Substring(0, path.LastIndexOf("\") + 1)
+            ' Quotes keep a path with spaces as one file name.
+            System.Diagnostics.Process.Start(Chr(34) & path & file & Chr(34))
+        Catch ex As Exception
+        Finally
+            Me.Close()
+        End Try
+    End Sub
+End Class

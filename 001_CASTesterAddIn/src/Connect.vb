@@ -88,7 +88,7 @@ Imports System.Windows.Forms
                 ' Position 1 puts the button first on the Tools command bar.
                 tsComand.AddControl(CType(applicationObject.CommandBars, Microsoft.Office.Core.CommandBars)("Tools"), 1)
             Catch ex As Exception
-                MsgBox("Error in placing Addin for CAS/Tester: " & Constants.vbCrLf & ex.Message)
+                MsgBox("Error in placing Addin for CAS/Tester: " & vbCrLf & ex.Message)
             End Try
         End If
     End Sub
@@ -211,8 +211,8 @@ Imports System.Windows.Forms
                 End If
             Else
                 'see if it was changed to a different type. If so, try the other report extension.
-                Dim newfilename As String = filename.ToLower
-                If System.IO.Path.GetExtension(newfilename) = CASTesterAddIn.HtmExtension Then
+                Dim newfilename As String = filename
+                If System.IO.Path.GetExtension(newfilename).ToLower = CASTesterAddIn.HtmExtension Then
                     newfilename = System.IO.Path.ChangeExtension(newfilename, CASTesterAddIn.XmlExtension)
                 Else
                     newfilename = System.IO.Path.ChangeExtension(newfilename, CASTesterAddIn.HtmExtension)
@@ -286,7 +286,7 @@ Imports System.Windows.Forms
     Public Shared ReadOnly Property IDEWindow() As Integer
         Get
             ' The handle of the IDE's main window, returned as an Integer.
-            Return applicationObject.MainWindow.HWnd
+            Return applicationObject.MainWindow.HWnd.ToInt32
         End Get
     End Property
 
@@ -300,10 +300,12 @@ Imports System.Windows.Forms
         End If
     End Sub
 
-    Private Sub OnProjectChanged(ByVal project As Project)
+    Private Sub OnProjectChanged(ByVal project As Project) Handles solutionEvents.ProjectAdded, solutionEvents.ProjectRemoved
+        RefreshDrives()
     End Sub
 
-    Private Sub OnProjectRenamed(ByVal project As Project, ByVal oldName As String)
+    Private Sub OnProjectRenamed(ByVal project As Project, ByVal oldName As String) Handles solutionEvents.ProjectRenamed
+        RefreshDrives()
     End Sub
 
 #End Region

@@ -14,7 +14,7 @@ Public Class CASTesterDemoInstaller
     Private strCasTester As String = "CasTester10.dlsc"
 
     Private strLicenseInfoKey As String = "SOFTWARE\Ralnorix, Inc.\Ralnorix CAS/Tester"
-    Private strCASTesterLauncher As String = "CASTesterLauncher11.xml"
+    Private strCASTesterLauncher As String = "castesterlauncher11.xml"
 
 
     Private strDesktopRegistryName As String = "VS2002Demo"
@@ -93,7 +93,7 @@ Public Class CASTesterDemoInstaller
             End Try
 
             strPathName = Application.ExecutablePath
-            strPathName = strPathName.Substring(0, strPathName.LastIndexOf(strSlash))
+            strPathName = strPathName.Substring(0, strPathName.LastIndexOf(IO.Path.DirectorySeparatorChar))
 
             ' Failures are swallowed so that uninstall never stops on a locked or missing file.
             Try
@@ -121,7 +121,7 @@ Public Class CASTesterDemoInstaller
                 ' Success and LicenseInstalled leave the exit code at 0. Other results below 100
                 ' also leave it at 0, and results of 100 or more are returned as the exit code.
                 Select Case InstallResult
-                    Case Ralnorix.MachineLicense.InstallErrorResults.Success, Ralnorix.MachineLicense.InstallErrorResults.LicenseInstalled
+                    Case Ralnorix.MachineLicense.InstallErrorResults.NoError, Ralnorix.MachineLicense.InstallErrorResults.DemoInstallOnPrevRegisteredSystem
 
                     Case Else
                         nInstallCode = CInt(InstallResult)
@@ -156,7 +156,7 @@ Public Class CASTesterDemoInstaller
                 InstallResult = ClientLicense1.InstallDemo(Ralnorix.MachineLicense.InstallationModes.Admin)
 
                 Select Case InstallResult
-                    Case Ralnorix.MachineLicense.InstallErrorResults.Success, Ralnorix.MachineLicense.InstallErrorResults.LicenseInstalled
+                    Case Ralnorix.MachineLicense.InstallErrorResults.NoError, Ralnorix.MachineLicense.InstallErrorResults.DemoInstallOnPrevRegisteredSystem
 
                     Case Else
                         nInstallCode = CInt(InstallResult)

@@ -74,8 +74,8 @@ Friend Class CasReportWriter
                 xsltreader = New IO.StreamReader(commandline.AlternateXSLT)
                 stylesheet = xsltreader.ReadToEnd
             Catch ex As Exception
-                Throw CasTesterException.CreateException(CasTesterException.CasTestExceptionTypes.AlternateSecuritySettings, _
-                    commandline.AlternateXSLT, ex.Message)
+                Throw CasTesterException.CreateException(CasTesterException.CasTestExceptionTypes.AltXSLMissing2, _
+                    New String() {commandline.AlternateXSLT, ex.Message})
             End Try
 
         Else
@@ -180,7 +180,7 @@ Friend Class CasReportWriter
         ' Drops everything before the last occurrence of the executable name, along with a
         ' quote right after it. For example, "C:\Tools\Ralnorix.CASTester.exe" /x becomes
         ' Ralnorix.CASTester.exe /x.
-        Dim demoCommandLine As String = System.Text.RegularExpressions.Regex.Replace(commandline.OriginalCommandLine, "(.*)((?i:ralnorix.castester.exe))(""?)", "$2")
+        Dim demoCommandLine As String = System.Text.RegularExpressions.Regex.Replace(commandline.OriginalCommandLine, "(.*)((?i:ralnorix.castester11.exe))(""?)", "$2")
         XmlTestNode.AppendChild(ReportDocument.CreateTextNode( _
             demoCommandLine))
         TestsNode.AppendChild(XmlTestNode)

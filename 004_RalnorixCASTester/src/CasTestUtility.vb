@@ -168,7 +168,7 @@ Partial Friend Class CasTestUtility
 
     Public Sub SetWindowsFocus(ByVal TargetForm As System.Windows.Forms.Form) Implements ICASUtility.SetWindowsFocus
         If TargetForm Is Nothing Then
-            Throw CasTesterException.CreateException(CasTesterException.CasTestExceptionTypes.FormSetToNothing, "SetWindowsFocus")
+            Throw CasTesterException.CreateException(CasTesterException.CasTestExceptionTypes.BadICasUtility, New String() {"SetWindowsFocus"})
         End If
 
         AssertedUtilities.SetWindowsFocus(TargetForm)
@@ -179,7 +179,7 @@ Partial Friend Class CasTestUtility
         ' In Visual Basic this is also true for Nothing, so both Nothing and an empty name
         ' throw.
         If windowname = "" Then
-            Throw CasTesterException.CreateException(CasTesterException.CasTestExceptionTypes.FormSetToNothing, "ClickControlOnForegroundWindow")
+            Throw CasTesterException.CreateException(CasTesterException.CasTestExceptionTypes.BadICasUtility, New String() {"ClickControlOnForegroundWindow"})
         End If
 
         AssertedUtilities.ClickControlOnForegroundWindow(windowname)

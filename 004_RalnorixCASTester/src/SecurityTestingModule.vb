@@ -386,13 +386,13 @@ Partial Module SecurityTestingModule
             controlMethod = controlType.GetMethod(methodName, BindingFlags.Instance Or BindingFlags.Static Or BindingFlags.Public Or BindingFlags.NonPublic)
 
             If controlMethod Is Nothing Then
-                MainReport.AddTestResult("NoMethodAccess", CasTesterException.CreateException(CasTesterException.CasTestExceptionTypes.MethodAccessing, New String() {methodName}), Nothing)
+                MainReport.AddTestResult("NoMethodAccess", CasTesterException.CreateException(CasTesterException.CasTestExceptionTypes.MissingMethod, New String() {methodName}), Nothing)
                 Exit Sub
             End If
 
             ' A function cannot be bound to the parameterless TestAction Sub, so non-void
             ' methods are called through MethodInfo.Invoke instead of a delegate.
-            If controlMethod.ReturnType.Name <> "Void" Then
+            If controlMethod.ReturnType.Name <> "Void" OrElse controlMethod.GetParameters.Length > 0 Then
                 shouldNeverThrowException = True
             End If
 

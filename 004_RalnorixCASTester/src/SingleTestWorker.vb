@@ -58,6 +58,17 @@ Friend Class TestRequest
         RequestKind = 7
     End Sub
 
+    ''' <summary>
+    ''' A request on an assembly: 1 ends the tested program, 3 ends the test form's loop, 5 creates
+    ''' the type named by typeName (the instance is returned in State).
+    ''' </summary>
+    Friend Sub New(ByVal a As System.Reflection.Assembly, ByVal typeName As String, ByVal kind As Integer)
+        CreateEvents()
+        TargetAssembly = a
+        MethodName = typeName
+        RequestKind = kind
+    End Sub
+
     Friend Sub New(ByVal m As System.Reflection.MethodInfo, ByVal o As Object, ByVal args() As Object)
         CreateEvents()
         RequestKind = 8
@@ -136,7 +147,7 @@ Partial Friend Class PermissionInvoker
         If SingleTest.DelegateTarget Is Nothing Then
             ' Target's method is invoked with no arguments. Its exceptions reach the caller
             ' wrapped in TargetInvocationException.
-            SingleTest.Method.Invoke(SingleTest.Target, Nothing)
+            SingleTest.Method.Invoke(SingleTest.Target, ArrayList.Repeat(Type.Missing, SingleTest.Method.GetParameters.Length).ToArray)
         Else
             SingleTest.DelegateTarget.DynamicInvoke(Nothing)
         End If

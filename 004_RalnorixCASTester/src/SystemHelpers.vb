@@ -52,6 +52,16 @@ Module SystemHelpers
         Return found
     End Function
 
+    Private m_ConsoleHandler As ConsoleCtrlHandler
+
+    ''' <summary>
+    ''' Registers ConsoleHandler for the console's control events; the delegate is kept in a field.
+    ''' </summary>
+    Friend Sub RegisterConsoleHandler()
+        m_ConsoleHandler = AddressOf ConsoleHandler
+        SetConsoleCtrlHandler(m_ConsoleHandler, True)
+    End Sub
+
     Friend Sub CheckLastDllError(ByVal value As Boolean)
         Dim lastError, result As Integer
         If result = 0 Then

@@ -151,7 +151,7 @@ Friend Class TestScriptCompiler
 
         'By default, reference system, system.data, system.drawing
 
-        Return "/debug /r:" & """" & Assembly.GetExecutingAssembly.Location & """,system.dll,system.drawing.dll,system.data.dll," & _
+        Return "/debug /r:" & """" & Assembly.GetExecutingAssembly.Location & """,System.dll,System.Drawing.dll,System.Data.dll," & _
          CSCCommandLine & " " & CSCCompilerSpecs
     End Function
 
@@ -489,7 +489,7 @@ Friend Class TestScriptCompiler
         If (GetTestDescription Is Nothing) Then
             'Get the permission description.
 
-            htTestDescriptions = GetApplyPermissionSets(tksTestScript)
+            htTestDescriptions = If(GetApplyPermissionSets(tksTestScript), New Collections.Hashtable)
 
             Dim psPset As PermissionSet = CType(htTestDescriptions.Item(enSetting), PermissionSet)
             Dim npsPermissionSet As NamedPermissionSet

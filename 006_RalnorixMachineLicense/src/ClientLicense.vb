@@ -88,6 +88,7 @@ Imports System.Resources
 
     Public Sub New(ByVal ResourceName As String)
         'Instantiates from resource. This is a safer method.
+        fa()
         LoadLicenseResources(Assembly.GetCallingAssembly, ResourceName)
     End Sub
 

@@ -21,6 +21,10 @@ Public Enum InstallationModes
     'thread after the deferred async installation has occured
 
     AsyncAllowDeferred = 2
+
+    'An administrator's install: the certificate is saved on this system and no server is contacted
+
+    Admin = 3
 End Enum
 
 ''' <summary>

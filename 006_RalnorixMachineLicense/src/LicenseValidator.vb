@@ -18,6 +18,56 @@ Friend Class LicenseValidator
     Protected InstallationRuntimeKey As String
     Protected DemoDaysLeft As Integer
 
+    ''' <summary>
+    ''' LicenseCode is Nothing for a demo; the password is the key of the certificate's dates.
+    ''' </summary>
+    Public Sub New(ByVal LicenseCode As InstallationCodeChecker, ByVal AppName As String, ByVal Password As String)
+        LicenseData = LicenseCode
+        ApplicationName = AppName
+        ProductKey = Password
+        SystemIdentifiers = CreateDefaultIdentifiers()
+    End Sub
+
+    ''' <summary>
+    ''' Builds the unsigned certificate for this system: a license when an installation code was
+    ''' given, else a demo that runs to the end of the day DemoExpiration days from today.
+    ''' </summary>
+    Public Function MakeLicenseCert() As XmlDocument
+        Dim xdoc As New XmlDocument
+        Dim info As XmlElement = xdoc.CreateElement("LicenseInfo")
+        xdoc.AppendChild(info)
+
+        Dim appEle As XmlElement = xdoc.CreateElement("Application")
+        appEle.AppendChild(xdoc.CreateElement("Name")).InnerText = ApplicationName
+        info.AppendChild(appEle)
+
+        info.AppendChild(xdoc.CreateElement("InstallationDate")).InnerText = LicenseDateCodec.EncodeDate(DateTime.Now, ProductKey)
+        If LicenseData Is Nothing Then
+            info.AppendChild(xdoc.CreateElement("ExpirationDate")).InnerText = LicenseDateCodec.EncodeDate(DateTime.Today.AddDays(DemoExpirationDays + 1), ProductKey)
+        Else
+            info.AppendChild(xdoc.CreateElement("InstallKey")).InnerText = LicenseData.Code
+        End If
+
+        info.AppendChild(BuildIdentifiersXml(SystemIdentifiers, xdoc))
+
+        'The RuntimeKey stays empty until a license server signs the certificate.
+        Dim unique As XmlElement = xdoc.CreateElement("UniqueInstallation")
+        unique.AppendChild(xdoc.CreateElement("GUID")).InnerText = Guid.NewGuid.ToString
+        unique.AppendChild(xdoc.CreateElement("RuntimeKey"))
+        info.AppendChild(unique)
+
+        If Not CustomDataStore Is Nothing Then
+            For Each entry As DictionaryEntry In CustomDataStore
+                Dim custEle As XmlElement = xdoc.CreateElement("CustomInformation")
+                custEle.SetAttribute("Name", CStr(entry.Key))
+                custEle.InnerText = CStr(entry.Value)
+                info.AppendChild(custEle)
+            Next
+        End If
+
+        Return xdoc
+    End Function
+
     Public Shared Function BuildIdentifiersXml(ByVal sids() As ISystemIdentifier, ByVal xdoc As XmlDocument) As XmlElement
         Dim idEle As XmlElement = xdoc.CreateElement("SystemIdentifiers")
         For Each s As ISystemIdentifier In sids

@@ -52,13 +52,14 @@ Friend Class BiosSerialIdentifier
             Dim machObj As System.Management.ManagementObject
             Dim searcher As New System.Management.ManagementObjectSearcher( _
       "SELECT * FROM Win32_BIOS")
+            Dim resultCollection As System.Management.ManagementObjectCollection
+            Try
             searcher.Options.Timeout = _
                 System.Management.ManagementOptions.InfiniteTimeout
 
             searcher.Options.ReturnImmediately = False
 
-            Dim resultCollection As System.Management.ManagementObjectCollection = searcher.Get()
-            Try
+            resultCollection = searcher.Get()
                 For Each machObj In resultCollection
                     Dim objName As Object = machObj.GetPropertyValue("SerialNumber")
                     If (Not (objName Is Nothing)) Then
@@ -70,7 +71,7 @@ Friend Class BiosSerialIdentifier
             Catch
                 'WMI issues are not critical -- don't fail license validation because of them.
             Finally
-                resultCollection.Dispose()
+                If Not resultCollection Is Nothing Then resultCollection.Dispose()
                 searcher.Dispose()
             End Try
 
@@ -92,6 +93,7 @@ Friend Class RootVolumeIdentifier
 
     Public ReadOnly Property Values() As String() Implements ISystemIdentifier.Values
         Get
+            If Environment.SystemDirectory = "" Then Return Nothing
             Dim vName As String = System.IO.Directory.GetDirectoryRoot(Environment.SystemDirectory)
 
             Dim vSN As Integer

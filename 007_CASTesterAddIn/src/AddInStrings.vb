@@ -221,7 +221,7 @@ End Module
             ' handled is set True only when a new launcher is created. Reactivating an existing
             ' one leaves it False.
             handled = False
-            If (executeOption = vsCommandExecOption.vsCommandExecOptionDefault) AndAlso (cmdName = ExecuteCommandName) Then
+            If (executeOption = vsCommandExecOption.vsCommandExecOptionDoDefault) AndAlso (cmdName = ExecuteCommandName) Then
 
                 ' An open launcher is restored from minimized before Activate, so it comes back on
                 ' screen rather than only taking focus.
@@ -329,8 +329,8 @@ End Module
 
         ''' <summary>
         ''' If the named report is missing, the sibling with the other extension is tried.
-        ''' "CasReport001.htm" falls back to "casreport001.xml", and any other extension (".xml",
-        ''' ".html") falls back to ".htm". The name is lowercased first, so the extension test
+        ''' "CasReport001.htm" falls back to "CasReport001.xml", and any other extension (".xml",
+        ''' ".html") falls back to ".htm". The extension is lowercased first, so the extension test
         ''' ignores case. The message reports the name as passed.
         ''' </summary>
         Shared Sub DisplayReportInIDE(ByVal filename As String)
@@ -345,9 +345,9 @@ End Module
                         _applicationObject.ItemOperations.Navigate(filename, vsNavigateOptions.vsNavigateOptionsDefault)
                     End If
                 Else
-                    Dim HTMLFName As String = filename.ToLower
+                    Dim HTMLFName As String = filename
 
-                    If Path.GetExtension(HTMLFName) = HtmlExtension Then
+                    If Path.GetExtension(HTMLFName).ToLower = HtmlExtension Then
                         HTMLFName = Path.ChangeExtension(HTMLFName, ".xml")
                     Else
                         HTMLFName = Path.ChangeExtension(HTMLFName, ".htm")
@@ -422,7 +422,7 @@ End Module
         ''' </summary>
         Shared ReadOnly Property IDEWindow() As Integer
             Get
-                Return _applicationObject.MainWindow.HWnd
+                Return _applicationObject.MainWindow.HWnd.ToInt32
             End Get
         End Property
 
@@ -436,11 +436,11 @@ End Module
         End Sub
 
         Private Sub solutionEvents_ProjectAdded(ByVal Project As EnvDTE.Project) Handles solutionEvents.ProjectAdded
-
+            InitAssemblyList()
         End Sub
 
         Private Sub solutionEvents_ProjectItemRenamed(ByVal Project As EnvDTE.Project, ByVal OldName As String) Handles solutionEvents.ProjectRenamed
-
+            InitAssemblyList()
 
         End Sub
 

@@ -20,7 +20,7 @@ Partial Public Class ReadMe
         Try
             path = Application.ExecutablePath
             ' Keeps the trailing backslash, so the file name appends directly.
-            path = path.Substring(0, path.LastIndexOf("\") + 1)
+            path = path.Substring(0, path.LastIndexOf(IO.Path.DirectorySeparatorChar) + 1)
             ' Quotes keep a path with spaces as one file name.
             System.Diagnostics.Process.Start(Chr(34) & path & file & Chr(34))
         Catch ex As Exception

@@ -62,9 +62,9 @@ namespace SampleConsoleApp
                     // Each LastIndexOf cut drops one trailing path segment: for
                     // C:\proj\bin\Debug\app.exe this gives C:\proj\bin\Debug, then C:\proj\bin,
                     // and the file opened is C:\proj\AssemblyInfo.cs.
-                    lAssemblyFile = lAssemblyFile.Substring(0, lAssemblyFile.LastIndexOf("\\"));
-                    lAssemblyFile = lAssemblyFile.Substring(0, lAssemblyFile.LastIndexOf("\\"));
-                    lTextReader = new System.IO.StreamReader(new System.IO.FileStream(lAssemblyFile.Substring(0, lAssemblyFile.LastIndexOf("\\") + 1) + "AssemblyInfo.cs", System.IO.FileMode.Open));
+                    lAssemblyFile = lAssemblyFile.Substring(0, lAssemblyFile.LastIndexOf(System.IO.Path.DirectorySeparatorChar));
+                    lAssemblyFile = lAssemblyFile.Substring(0, lAssemblyFile.LastIndexOf(System.IO.Path.DirectorySeparatorChar));
+                    lTextReader = new System.IO.StreamReader(new System.IO.FileStream(lAssemblyFile.Substring(0, lAssemblyFile.LastIndexOf(System.IO.Path.DirectorySeparatorChar) + 1) + "AssemblyInfo.cs", System.IO.FileMode.Open));
                     lAssemblyFile = lTextReader.ReadLine();
                     lTextReader.Close();
                     Console.WriteLine("First line of file contains "  + lAssemblyFile);

@@ -72,10 +72,10 @@ Namespace SampleConsoleApp
                     Dim theDirectory As String = Application.ExecutablePath
                     ' This cuts the file name off the executable path. For example,
                     ' C:\a\bin\app.exe becomes C:\a\bin.
-                    theDirectory = theDirectory.Substring(0, theDirectory.LastIndexOf("\"))
+                    theDirectory = theDirectory.Substring(0, theDirectory.LastIndexOf(IO.Path.DirectorySeparatorChar))
                     ' This keeps the parent folder with its trailing backslash, so C:\a\bin opens
                     ' C:\a\AssemblyInfo.vb. FileMode.Open throws if that file does not exist.
-                    Dim sr As New StreamReader(New FileStream(theDirectory.Substring(0, theDirectory.LastIndexOf("\") + 1) + "AssemblyInfo.vb", FileMode.Open))
+                    Dim sr As New StreamReader(New FileStream(theDirectory.Substring(0, theDirectory.LastIndexOf(IO.Path.DirectorySeparatorChar) + 1) + "AssemblyInfo.vb", FileMode.Open))
                     Dim s As String
                     ' Read and display the first line of the file.
                     s = sr.ReadLine()

@@ -1,4 +1,3 @@
-Option Strict Off
 Imports CASTesterUI
 
 ''' <summary>
@@ -49,9 +48,9 @@ Public Class LauncherTests
     End Function
 
     ''' <summary>
-    ''' Clicks Run and returns the text of every message box it shows (each one is closed).
+    ''' Does action (a click) and returns the text of every message box it shows (each one is closed).
     ''' </summary>
-    Private Shared Function ClickRun(ByVal launcher As CASTesterLauncher) As String
+    Private Shared Function Messages(ByVal action As Action) As String
         Dim shown As String = ""
         Dim closer As New Timer
         closer.Interval = 100
@@ -67,9 +66,13 @@ Public Class LauncherTests
                                     Next
                                 End Sub
         closer.Start()
-        CType(Ctl(launcher, "btnRun"), Button).PerformClick()
+        action()
         closer.Stop()
         Return shown
+    End Function
+
+    Private Shared Function ClickRun(ByVal launcher As CASTesterLauncher) As String
+        Return Messages(Sub() CType(Ctl(launcher, "btnRun"), Button).PerformClick())
     End Function
 
     <Fact>
@@ -96,7 +99,49 @@ Public Class LauncherTests
 
         Dim report As String = Path.Combine(work, "CasReport001.htm")
         Assert.True(File.Exists(report))
+        'the shell's open command runs on its own
+        Dim waited As Integer = 0
+        While Not File.Exists(log) AndAlso waited < 100
+            Threading.Thread.Sleep(100)
+            waited += 1
+        End While
         Assert.Contains(report, File.ReadAllText(log))
+        Directory.Delete(work, True)
+    End Sub
+
+    <Fact>
+    Public Sub ClassModeRunsOneTestOfTheClassTemplate()
+        Dim work As String = Path.Combine(Path.GetTempPath(), "launcher-class-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(work)
+        Dim dll As String = Path.Combine(work, "SampleDLL.dll")
+        File.Copy(Path.Combine(LauncherFolder, "SampleDLL.dll"), dll)
+        Environment.SetEnvironmentVariable("XDG_OPEN_LOG", Path.Combine(work, "xdg-open.log"))
+        InstallDemoLicence()
+
+        Dim launcher As CASTesterLauncher = OpenLauncher()
+        Try
+            Dim names As ComboBox = CType(Ctl(launcher, "cboTestName"), ComboBox)
+            Assert.Equal("", Messages(Sub() CType(Ctl(launcher, "rdoScript"), RadioButton).Checked = True))
+            Assert.Equal(1, names.Items.Count)
+            'Class mode lists the class template's tests after the prompt
+            Assert.Equal("", Messages(Sub() CType(Ctl(launcher, "rdoClass"), RadioButton).Checked = True))
+            Assert.Equal(13, names.Items.Count)
+            Assert.Equal("Select a Single Test name to run", names.Items(0).ToString())
+            CType(Ctl(launcher, "cboAssembly"), ComboBox).Text = dll
+            CType(Ctl(launcher, "txtClassName"), TextBox).Text = "SampleDLL.SampleDLLClass.PubRetInt"
+            CType(Ctl(launcher, "rdoSingleTest"), RadioButton).Checked = True
+            names.SelectedIndex = names.FindString("UIPermission - ")
+            CType(Ctl(launcher, "chkAllowAbort"), CheckBox).Checked = False
+            Dim shown As String = ClickRun(launcher)
+            Assert.True(shown = "", shown)
+        Finally
+            launcher.Close()
+        End Try
+
+        Dim report As String = File.ReadAllText(Path.Combine(work, "CasReport001.xml"))
+        Assert.Contains("UIPermission", report)
+        Assert.DoesNotContain("FileIOPermission", report)
+        Directory.Delete(work, True)
     End Sub
 
     <Theory>

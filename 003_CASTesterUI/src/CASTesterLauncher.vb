@@ -21,8 +21,7 @@ Public Class CASTesterLauncher
     'The desktop's open-a-document command on Unix hosts
     Private Const ShellOpenName As String = "xdg-open"
 
-    'Paths read from the saved settings file
-    Private Shared ReadOnly mp_rootpath As String() = {"RalnorixCASTester"}
+    'Path of the element whose attributes hold the timeouts in the saved settings file
     Private Shared ReadOnly mp_timeoutpath As String() = {"RalnorixCASTester", "Options", "TimeOut"}
 
     Private m_runAsAddIn As Boolean
@@ -52,6 +51,9 @@ Public Class CASTesterLauncher
         Application.Run(launcher)
     End Sub
 
+    ''' <summary>
+    ''' Creates the launcher window; its settings are read when it loads.
+    ''' </summary>
     Public Sub New()
         MyBase.New()
         InitializeComponent()
@@ -334,8 +336,8 @@ Public Class CASTesterLauncher
     Private Sub CASTesterLauncher_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
         CheckLicense()
         LoadSettings()
+        'Checking the test method's radio button fills the single test list
         ShowSettings()
-        InitTestNameList()
     End Sub
 
     Private Sub CASTesterLauncher_Closed(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Closed

@@ -64,7 +64,9 @@ Friend Module AssertedUtilities
             ' Any message on the UI thread runs the request through the message filter; this
             ' call makes sure one arrives.
             target.BeginInvoke(New MethodInvoker(AddressOf invoker.RunNextRequest))
-            If Not request.CompletionSignal.WaitOne(m_CommandLineInfo.TimeoutTest + m_CommandLineInfo.TimeoutExec, False) Then
+            ' Ending the program or the loop (kinds 1 and 3) is only tried: a busy UI thread is
+            ' left to the caller's own time limits.
+            If Not request.CompletionSignal.WaitOne(m_CommandLineInfo.TimeoutTest + m_CommandLineInfo.TimeoutExec, False) AndAlso request.RequestKind > 3 Then
                 request.Error = CasTesterException.CreateException(CasTesterException.CasTestExceptionTypes.WatchDogException)
             End If
             m_WaitingRequest = Nothing

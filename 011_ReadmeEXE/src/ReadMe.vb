@@ -25,7 +25,7 @@ Partial Public Class ReadMe
             System.Diagnostics.Process.Start(Chr(34) & path & file & Chr(34))
         Catch ex As Exception
         Finally
-            Me.Close()
+            Me.Enabled = True : Me.Close()
         End Try
     End Sub
 End Class

@@ -151,14 +151,11 @@ Public Class SamplesTests
     <Fact> _
     Public Sub InterestAppAfterLoadTellsWhenServerIsUnreachable()
         Dim online As String = New OfflineInterestApp().LoadForm(True)
+        ' The domain stays loaded: unloading one that made Windows Forms controls brings Mono down.
         Dim domain As AppDomain = AppDomain.CreateDomain("offline", Nothing, AppDomain.CurrentDomain.SetupInformation)
-        Try
-            Dim probe As OfflineInterestApp = CType(domain.CreateInstanceAndUnwrap(GetType(OfflineInterestApp).Assembly.FullName, GetType(OfflineInterestApp).FullName), OfflineInterestApp)
-            Assert.StartsWith("True|", online)
-            Assert.Equal("False|No internet access.  Please input value manually.", probe.LoadForm(False))
-        Finally
-            AppDomain.Unload(domain)
-        End Try
+        Dim probe As OfflineInterestApp = CType(domain.CreateInstanceAndUnwrap(GetType(OfflineInterestApp).Assembly.FullName, GetType(OfflineInterestApp).FullName), OfflineInterestApp)
+        Assert.StartsWith("True|", online)
+        Assert.Equal("False|No internet access.  Please input value manually.", probe.LoadForm(False))
     End Sub
 
     ' ---- TextViewer1: Before VB (010), After VB (009), Before C# (009) ----
@@ -334,7 +331,9 @@ Public Class SamplesTests
     <Theory, InlineData("bin/SampleConsoleApp.exe"), InlineData("bin/Debug/CommandLineDemo.exe")> _
     Public Sub ConsoleSampleReadsRegistryAndClipboard(ByVal exe As String)
         Const vs71 As String = "SOFTWARE\Microsoft\VisualStudio\7.1"
-        Registry.LocalMachine.CreateSubKey(vs71).SetValue("InstallDir", "/opt/vs71/")
+        Using key As RegistryKey = Registry.LocalMachine.CreateSubKey(vs71)
+            key.SetValue("InstallDir", "/opt/vs71/")
+        End Using
         Try
             Assert.EndsWith("Visual Studio 2003 is installed in /opt/vs71/|1", RunSample(exe, "1"))
         Finally

@@ -102,20 +102,40 @@ Public Class TesterTests
         "  End Sub" & vbLf & _
         "End Class" & vbLf
 
+    ''' <summary>A VB script: two denied permissions and one permission set.</summary>
+    Private Const SampleDllScript As String = "Imports System.Security" & vbLf & "Imports System.Security.Permissions" & vbLf & _
+        "Public Class TestScript" & vbLf & _
+        "  Public DenyPermissions As New System.Collections.Hashtable" & vbLf & _
+        "  Public ApplyPermissionSets As New System.Collections.Hashtable" & vbLf & _
+        "  Public Sub New(ByVal u As Ralnorix.CASTester.ICASUtility)" & vbLf & _
+        "    DenyPermissions.Add(""FileIO"", New FileIOPermission(PermissionState.Unrestricted))" & vbLf & _
+        "    DenyPermissions.Add(""Environment"", New EnvironmentPermission(PermissionState.Unrestricted))" & vbLf & _
+        "    ApplyPermissionSets.Add(""Empty set"", New PermissionSet(PermissionState.None))" & vbLf & _
+        "  End Sub" & vbLf & _
+        "  Public Sub Test(ByVal a As System.Reflection.Assembly, ByVal u As Ralnorix.CASTester.ICASUtility)" & vbLf & _
+        "    u.AddProgressNoteToReport(""Shared value: "" & a.GetType(""SampleDLL.SampleDLLClass"").GetMethod(""PubSharedRetInt"").Invoke(Nothing, Nothing).ToString)" & vbLf & _
+        "  End Sub" & vbLf & _
+        "End Class" & vbLf
+
     <Theory>
-    <InlineData("examples/SampleDLL.cs")>
-    <InlineData("examples/SampleDLL.vb")>
-    Public Sub ScriptAgainstSampleDllWritesReportBesideIt(ByVal script As String)
+    <InlineData("cs", 4)>
+    <InlineData("vb", 3)>
+    Public Sub ScriptAgainstSampleDllWritesReportBesideIt(ByVal language As String, ByVal tests As Integer)
         Dim dll As String = CopyAssembly("SampleDLL.dll")
-        Dim result As RunResult = RunTester(Q(Path.Combine(m_Fixture.RepoRoot, script)) & " /AF " & Q(dll))
+        Dim script As String = Path.Combine(m_Fixture.RepoRoot, "examples/SampleDLL.cs")
+        If language = "vb" Then
+            script = Path.Combine(Path.GetDirectoryName(dll), "sample.vb")
+            File.WriteAllText(script, SampleDllScript)
+        End If
+        Dim result As RunResult = RunTester(Q(script) & " /AF " & Q(dll))
 
         Assert.True(result.ExitCode = 0, result.ErrorOutput)
         Assert.EndsWith("CasReport001.xml", result.Output.Trim())
         Dim report As XmlDocument = LoadReport(dll)
-        Dim tests As Integer = report.SelectNodes("/Tests/Test").Count
-        Assert.True(tests > 1)
+        Assert.Equal(tests, report.SelectNodes("/Tests/Test").Count)
         Assert.Equal(tests, report.SelectNodes("/Tests/Test/SecuritySetting").Count)
         Assert.Equal(tests, report.SelectNodes("/Tests/TestSummary/TestSummaryLine").Count)
+        Assert.Equal(tests, report.SelectNodes("/Tests/TestSummary/TestSummaryLine[Result='Passed']").Count)
         ' The demo licence: days left in the report and in its HTML.
         Assert.Equal("30", report.SelectSingleNode("/Tests/DemoRemaining").InnerText)
         Assert.Contains("30 days remaining", File.ReadAllText(Path.Combine(Path.GetDirectoryName(dll), "CasReport001.htm")))

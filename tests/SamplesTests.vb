@@ -94,6 +94,9 @@ Public Class SamplesTests
     <Theory, InlineData(GetType(InterestApp_After.Calculate)), InlineData(GetType(InterestApp_Before.Calculate))> _
     Public Sub InterestAppCalculatesPaymentAndDrawsChart(ByVal formType As Type)
         Using f As Form = CType(Activator.CreateInstance(formType), Form)
+            ' Away from the corner where other tests' windows open, as the chart is read off the screen.
+            f.StartPosition = FormStartPosition.Manual
+            f.Location = New Point(780, 530)
             f.Show()
             Application.DoEvents()
             Member(Of TextBox)(f, "TextPrincipal").Text = "100000"

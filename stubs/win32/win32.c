@@ -37,8 +37,9 @@ DWORD GetTickCount(void)
     return (DWORD)((uint64_t)ts.tv_sec * 1000u + (uint64_t)ts.tv_nsec / 1000000u);
 }
 
-/* Fills the volume serial number (the file system id of the volume holding rootPath); the
- * other out-buffers are filled when given. Returns 0 if the path is not found. */
+/* Fills the volume serial number (the file system id of the volume holding rootPath) and the
+ * other out-values when given (no volume label; no file system name). Returns 0 if the path is
+ * not found. */
 BOOL GetVolumeInformation(const char *rootPath, char *volumeName, DWORD volumeNameSize,
                           DWORD *serialNumber, DWORD *maxComponentLength, DWORD *fileSystemFlags,
                           char *fileSystemName, DWORD fileSystemNameSize)
@@ -60,15 +61,9 @@ BOOL GetVolumeInformation(const char *rootPath, char *volumeName, DWORD volumeNa
         *fileSystemFlags = 0x3; /* FILE_CASE_SENSITIVE_SEARCH | FILE_CASE_PRESERVED_NAMES */
     if (volumeName && volumeNameSize > 0)
         volumeName[0] = 0;
-    if (fileSystemName && fileSystemNameSize > 0) {
-        strncpy(fileSystemName, "ext", fileSystemNameSize - 1);
-        fileSystemName[fileSystemNameSize - 1] = 0;
-    }
+    if (fileSystemName && fileSystemNameSize > 0)
+        fileSystemName[0] = 0;
     return 1;
-}
-BOOL GetVolumeInformationA(const char *r, char *v, DWORD vs, DWORD *s, DWORD *m, DWORD *f, char *n, DWORD ns)
-{
-    return GetVolumeInformation(r, v, vs, s, m, f, n, ns);
 }
 
 /* Console control handlers: a signal only wakes a watcher thread (through a pipe); that thread
@@ -226,10 +221,6 @@ unsigned int RegisterWindowMessage(const char *name)
     }
     pthread_mutex_unlock(&messageLock);
     return id;
-}
-unsigned int RegisterWindowMessageA(const char *name)
-{
-    return RegisterWindowMessage(name);
 }
 
 /* ---- IPHLPAPI.DLL ------------------------------------------------------------------------ */

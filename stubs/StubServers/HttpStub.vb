@@ -2,8 +2,8 @@
 ' website's testhttp.txt): a small HTTP server on 127.0.0.1 that the programs reach as their proxy
 ' (http_proxy). A request for http://host/path is answered with the file <folder>/host/path.
 Public Class HttpStub
+    Inherits LoopbackServer
 
-    Private m_listener As TcpListener
     Private m_root As String
 
     ''' <summary>
@@ -11,30 +11,11 @@ Public Class HttpStub
     ''' <paramref name="root"/> (one subfolder per host name).
     ''' </summary>
     Public Sub New(ByVal port As Integer, ByVal root As String)
-        m_listener = New TcpListener(IPAddress.Loopback, port)
+        MyBase.New(port)
         m_root = Path.GetFullPath(root)
     End Sub
 
-    ''' <summary>
-    ''' Starts listening; each connection is answered on a thread of its own.
-    ''' </summary>
-    Public Sub Start()
-        m_listener.Start()
-        Dim t As New Thread(AddressOf AcceptLoop)
-        t.IsBackground = True
-        t.Start()
-    End Sub
-
-    Private Sub AcceptLoop()
-        Do
-            Dim client As TcpClient = m_listener.AcceptTcpClient()
-            Dim t As New Thread(AddressOf Serve)
-            t.IsBackground = True
-            t.Start(client)
-        Loop
-    End Sub
-
-    Private Sub Serve(ByVal state As Object)
+    Protected Overrides Sub Serve(ByVal state As Object)
         Using client As TcpClient = DirectCast(state, TcpClient)
             Try
                 Dim stream As NetworkStream = client.GetStream()

@@ -2,8 +2,8 @@
 ' Email"): an SMTP server on 127.0.0.1 that stores each message it receives as one file,
 ' <folder>/<time>-<number>.eml, the envelope first (X-Envelope-From, X-Envelope-To lines).
 Public Class SmtpStub
+    Inherits LoopbackServer
 
-    Private m_listener As TcpListener
     Private m_folder As String
     Private Shared s_count As Integer
 
@@ -12,32 +12,13 @@ Public Class SmtpStub
     ''' <paramref name="folder"/>.
     ''' </summary>
     Public Sub New(ByVal port As Integer, ByVal folder As String)
-        m_listener = New TcpListener(IPAddress.Loopback, port)
+        MyBase.New(port)
         m_folder = folder
         Directory.CreateDirectory(folder)
     End Sub
 
-    ''' <summary>
-    ''' Starts listening; each connection is a session on a thread of its own.
-    ''' </summary>
-    Public Sub Start()
-        m_listener.Start()
-        Dim t As New Thread(AddressOf AcceptLoop)
-        t.IsBackground = True
-        t.Start()
-    End Sub
-
-    Private Sub AcceptLoop()
-        Do
-            Dim client As TcpClient = m_listener.AcceptTcpClient()
-            Dim t As New Thread(AddressOf Session)
-            t.IsBackground = True
-            t.Start(client)
-        Loop
-    End Sub
-
     ' One SMTP session (RFC 5321 commands that clients send without extensions).
-    Private Sub Session(ByVal state As Object)
+    Protected Overrides Sub Serve(ByVal state As Object)
         Using client As TcpClient = DirectCast(state, TcpClient)
             Try
                 Dim stream As NetworkStream = client.GetStream()

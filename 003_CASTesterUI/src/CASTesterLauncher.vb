@@ -313,6 +313,9 @@ Public Class CASTesterLauncher
     Private Function CheckLicense() As String
         Try
             Dim license As New Ralnorix.MachineLicense.ClientLicense(LicenseResourceName)
+            'The activator's address, built as the installer builds it
+            license.LicenseServers = New String() {WebsiteUrl.Replace(WriteMode & WriteMode & WriteMode, DlsPrefix) & _
+                ForwardSlash & DlsServerName & ForwardSlash & ActivatorWord & DotSeparator & AsmxWord}
             Dim status As Ralnorix.MachineLicense.ValidationStatus = license.VerifyLicense(False)
             If license.DemoVersion Then
                 Me.Text = DemoAppTitle

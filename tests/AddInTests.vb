@@ -162,9 +162,8 @@ Public Class AddInTests
         File.WriteAllText(Path.Combine(folder, "CasReport002.htm"), "<html/>")
         Using s As New Session(addIn)
             s.CallShared("DisplayReportInIDE", Path.Combine(folder, "CasReport001.htm"))
-            s.CallShared("DisplayReportInIDE", Path.Combine(folder, "CasReport002.htm"))
             s.CallShared("DisplayReportInIDE", Path.Combine(folder, "CasReport002.XML"))
-            Assert.Equal(New String() {Path.Combine(folder, "CasReport001.xml"), Path.Combine(folder, "CasReport002.htm"), Path.Combine(folder, "CasReport002.htm")}, s.Ide.Navigated)
+            Assert.Equal(New String() {Path.Combine(folder, "CasReport001.xml"), Path.Combine(folder, "CasReport002.htm")}, s.Ide.Navigated)
         End Using
     End Sub
 

@@ -9,6 +9,9 @@ Public Class LauncherTests
 
     Private Shared ReadOnly LauncherFolder As String = Path.GetDirectoryName(New Uri(GetType(CASTesterLauncher).Assembly.CodeBase).LocalPath)
     Private Shared ReadOnly ConfigFile As String = Path.Combine(LauncherFolder, "castesterlauncher11.xml")
+    Private Shared ReadOnly Licence As String = Path.Combine(LauncherFolder, "CasTester10.dlsc")
+    'where the launcher's licence check looks: beside the loaded assembly (xunit's shadow copy)
+    Private Shared ReadOnly LoadedLicence As String = Path.Combine(Path.GetDirectoryName(GetType(CASTesterLauncher).Assembly.Location), "CasTester10.dlsc")
 
     Private Shared Function RepoRoot() As String
         Dim folder As String = LauncherFolder
@@ -84,9 +87,11 @@ Public Class LauncherTests
         Dim log As String = Path.Combine(work, "xdg-open.log")
         Environment.SetEnvironmentVariable("XDG_OPEN_LOG", log)
         InstallDemoLicence()
+        If LoadedLicence <> Licence Then File.Copy(Licence, LoadedLicence, True)
 
         Dim launcher As CASTesterLauncher = OpenLauncher()
         Try
+            Assert.Equal("CAS/Tester Launcher - DEMO Edition", launcher.Text)
             CType(Ctl(launcher, "cboAssembly"), ComboBox).Text = dll
             CType(Ctl(launcher, "rdoScript"), RadioButton).Checked = True
             CType(Ctl(launcher, "cboTestScript"), ComboBox).Text = Path.Combine(RepoRoot(), "examples/SampleDLL.cs")
@@ -125,7 +130,9 @@ Public Class LauncherTests
             Assert.Equal(1, names.Items.Count)
             'Class mode lists the class template's tests after the prompt
             Assert.Equal("", Messages(Sub() CType(Ctl(launcher, "rdoClass"), RadioButton).Checked = True))
-            Assert.Equal(13, names.Items.Count)
+            Dim template As New Xml.XmlDocument
+            template.Load(Path.Combine(RepoRoot(), "004_RalnorixCASTester/src/ClassTemplateDescription.resx"))
+            Assert.Equal(1 + template.SelectNodes("/root/data").Count, names.Items.Count)
             Assert.Equal("Select a Single Test name to run", names.Items(0).ToString())
             CType(Ctl(launcher, "cboAssembly"), ComboBox).Text = dll
             CType(Ctl(launcher, "txtClassName"), TextBox).Text = "SampleDLL.SampleDLLClass.PubRetInt"
@@ -141,6 +148,31 @@ Public Class LauncherTests
         Dim report As String = File.ReadAllText(Path.Combine(work, "CasReport001.xml"))
         Assert.Contains("UIPermission", report)
         Assert.DoesNotContain("FileIOPermission", report)
+        Directory.Delete(work, True)
+    End Sub
+
+    <Fact>
+    Public Sub RunWithoutLicenceCertificateShowsItsMessage()
+        Dim work As String = Path.Combine(Path.GetTempPath(), "launcher-nolicence-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(work)
+        Dim dll As String = Path.Combine(work, "SampleDLL.dll")
+        File.Copy(Path.Combine(LauncherFolder, "SampleDLL.dll"), dll)
+        InstallDemoLicence()
+        Dim launcher As CASTesterLauncher = Nothing
+        File.Move(Licence, Licence & ".away")
+        Try
+            File.Delete(LoadedLicence)
+            launcher = OpenLauncher()
+            Assert.Equal("CAS/Tester Launcher", launcher.Text)
+            CType(Ctl(launcher, "cboAssembly"), ComboBox).Text = dll
+            CType(Ctl(launcher, "txtClassName"), TextBox).Text = "SampleDLL.SampleDLLClass.PubRetInt"
+            CType(Ctl(launcher, "chkAllowAbort"), CheckBox).Checked = False
+            Assert.Contains("CAS/Tester license certificate file not found.", ClickRun(launcher))
+        Finally
+            If launcher IsNot Nothing Then launcher.Close()
+            File.Move(Licence & ".away", Licence)
+        End Try
+        Assert.Empty(Directory.GetFiles(work, "CasReport*"))
         Directory.Delete(work, True)
     End Sub
 

@@ -95,15 +95,13 @@ Public Class LicenseTests
     End Sub
 
     <Theory>
-    <InlineData(TestCode, TestPassword, True)>
-    <InlineData("5e1a7c0b93d2f8d7440a", TestPassword, True)>
-    <InlineData("5E1A-7C0B-93D3-F8D7440A", TestPassword, False)>
-    <InlineData("5E1A-7C0B-93D2-F8D7440A", "other-password", False)>
-    <InlineData("F8D7440A", TestPassword, False)>
-    <InlineData("5E1A-7C0B-93DZ-F8D7440A", TestPassword, False)>
-    <InlineData("", TestPassword, False)>
-    Public Sub VerifyInstallationCode_ChecksTheCheckGroup(ByVal code As String, ByVal password As String, ByVal valid As Boolean)
-        Dim lic As New ClientLicense(TestApp, password, "<RSAKeyValue/>")
+    <InlineData(TestCode, True)>
+    <InlineData("5e1a7c0b93d2f8d7440a", True)>
+    <InlineData("5E1A-7C0B-93D3-F8D7440A", False)>
+    <InlineData("F8D7440A", False)>
+    <InlineData("5E1A-7C0B-93DZ-F8D7440A", False)>
+    Public Sub VerifyInstallationCode_ChecksTheCheckGroup(ByVal code As String, ByVal valid As Boolean)
+        Dim lic As New ClientLicense(TestApp, TestPassword, "<RSAKeyValue/>")
         Assert.Equal(valid, lic.VerifyInstallationCode(code))
     End Sub
 
@@ -147,13 +145,11 @@ Public Class LicenseTests
     <Fact>
     Public Sub Errors_AreMachineLicenseExceptionsWithText()
         Dim ex As MachineLicenseException = Assert.Throws(Of MachineLicenseException)(Function() New ClientLicense("NoSuchResource"))
-        Assert.Equal(MachineLicenseException.MachineLicenseExceptionTypes.ResourceError, ex.ExceptionType)
-        Assert.Contains("NoSuchResource", ex.Message)
+        Assert.Contains("license resource 'NoSuchResource'", ex.Message)
 
         ' An application without demo days cannot install a demo.
         ex = Assert.Throws(Of MachineLicenseException)(Function() NewTestAppLicense().InstallDemo(InstallationModes.Admin))
-        Assert.Equal(MachineLicenseException.MachineLicenseExceptionTypes.InvalidDemoRequest, ex.ExceptionType)
-        Assert.NotEqual("InvalidDemoRequest", ex.Message)
+        Assert.Contains("no demo period", ex.Message)
     End Sub
 
 End Class

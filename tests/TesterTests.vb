@@ -178,6 +178,18 @@ Public Class TesterTests
     End Sub
 
     <Fact>
+    Public Sub TestOverItsTimeIsStoppedAndNoted()
+        Dim dll As String = CopyAssembly("SampleDLL.dll")
+        Dim script As String = Path.Combine(Path.GetDirectoryName(dll), "slow.vb")
+        File.WriteAllText(script, SampleDllScript.Replace("    u.AddProgressNoteToReport", "    System.Threading.Thread.Sleep(2500) : u.AddProgressNoteToReport"))
+        ' /ST=0 /TT=0: the watchdog allows 1 s.
+        Dim result As RunResult = RunTester(Q(script) & " /AF " & Q(dll) & " /ST=0 /TT=0 /TE=FileIO")
+
+        Assert.True(result.ExitCode = 0, result.ErrorOutput)
+        Assert.Equal("The test did not finish within the allowed time and was stopped.", LoadReport(dll).SelectSingleNode("/Tests/Test/ProgressNote").InnerText)
+    End Sub
+
+    <Fact>
     Public Sub CompileErrorIsReportedWithItsSourceLine()
         Dim dll As String = CopyAssembly("SampleDLL.dll")
         Dim script As String = Path.Combine(Path.GetDirectoryName(dll), "broken.vb")
@@ -235,7 +247,7 @@ Public Class TesterTests
             Assert.Equal(0, p.ExitCode)
         End Using
         Dim report As XmlDocument = LoadReport(dll)
-        Assert.InRange(report.SelectNodes("/Tests/Test").Count, 1, 11)
+        Assert.InRange(report.SelectNodes("/Tests/Test").Count, 1, 10)
         Assert.Equal("The run was aborted; the remaining tests were not run.", report.SelectSingleNode("/Tests/Test[last()]/ProgressNote").InnerText)
     End Sub
 

@@ -1,12 +1,12 @@
 ' Class template: the tester's built-in test script for class mode (/CL= without a script). It is
 ' embedded in the tester as a resource and compiled at run time, not compiled into the tester.
 ' Each key of DenyPermissions is one standard permission test; the ClassTemplateDescription
-' resource describes each key. There is no Test method, so the /CL= class or method is what each
-' test calls.
+' resource describes each key (no PrintingPermission: Mono's PrintingPermission.ToXml gives
+' Nothing, so the report could not describe it). There is no Test method, so the /CL= class or
+' method is what each test calls.
 Imports System.Collections
 Imports System.Net
 Imports System.Security.Permissions
-Imports System.Drawing.Printing
 Imports Ralnorix.CASTester
 
 Public Class TestScript
@@ -25,7 +25,6 @@ Public Class TestScript
         DenyPermissions.Add("WebPermission", New WebPermission(PermissionState.Unrestricted))
         DenyPermissions.Add("SocketPermission", New SocketPermission(PermissionState.Unrestricted))
         DenyPermissions.Add("DnsPermission", New DnsPermission(PermissionState.Unrestricted))
-        DenyPermissions.Add("PrintingPermission", New PrintingPermission(PermissionState.Unrestricted))
     End Sub
 
 End Class

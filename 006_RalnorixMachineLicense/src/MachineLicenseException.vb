@@ -27,17 +27,6 @@ Public NotInheritable Class MachineLicenseException
     ''' </summary>
     Private Shared m_SyncRoot() As Integer = New Integer() {0}
 
-    Private m_ExceptionType As MachineLicenseExceptionTypes
-
-    ''' <summary>
-    ''' The kind of failure this exception reports.
-    ''' </summary>
-    Public ReadOnly Property ExceptionType() As MachineLicenseExceptionTypes
-        Get
-            Return m_ExceptionType
-        End Get
-    End Property
-
     ''' <summary>
     ''' Creates the exception with an already localized message.
     ''' </summary>
@@ -50,10 +39,6 @@ Public NotInheritable Class MachineLicenseException
     ''' </summary>
     Public Sub New(ByVal message As String, ByVal innerexception As Exception)
         MyBase.New(message, innerexception)
-    End Sub
-
-    Private Sub New(ByVal info As System.Runtime.Serialization.SerializationInfo, ByVal context As System.Runtime.Serialization.StreamingContext)
-        MyBase.New(info, context)
     End Sub
 
     Friend Shared Function CreateException(ByVal ExceptionType As MachineLicenseExceptionTypes) As MachineLicenseException
@@ -82,8 +67,6 @@ Public NotInheritable Class MachineLicenseException
         Else
             CreateException = New MachineLicenseException(message, InnerException)
         End If
-
-        CreateException.m_ExceptionType = ExceptionType
     End Function
 
     ''' <summary>

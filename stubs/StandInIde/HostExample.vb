@@ -44,7 +44,7 @@ Public Module HostExample
         Dim addInType As Type = Assembly.LoadFrom(assemblyPath).GetTypes().First(Function(t) GetType(Extensibility.IDTExtensibility2).IsAssignableFrom(t) AndAlso t.IsDefined(GetType(Runtime.InteropServices.ProgIdAttribute), False))
         Dim progId As String = DirectCast(addInType.GetCustomAttributes(GetType(Runtime.InteropServices.ProgIdAttribute), False)(0), Runtime.InteropServices.ProgIdAttribute).Value
         connectObject = DirectCast(Activator.CreateInstance(addInType), Extensibility.IDTExtensibility2)
-        Dim addIn As EnvDTE.AddIn = ide.CreateAddIn(progId, connectObject)
+        Dim addIn As EnvDTE.AddIn = ide.CreateAddIn(progId)
         Dim custom As Array = New Object() {}
         connectObject.OnConnection(ide.DTE, Extensibility.ext_ConnectMode.ext_cm_AfterStartup, addIn, custom)
         Return addIn

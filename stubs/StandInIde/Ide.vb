@@ -20,7 +20,6 @@ Public Class Ide
     Private ReadOnly m_SolutionEvents As EnvDTE.SolutionEvents = DteProxy.Wrap(Of EnvDTE.SolutionEvents)(New Object)
     Private ReadOnly m_Dte As EnvDTE.DTE
     Private m_MainForm As Form
-    Private m_ActiveWindow As String
 
     ''' <summary>
     ''' An IDE with a solution made of the projects in these folders, in this order.
@@ -44,8 +43,8 @@ Public Class Ide
     ''' <summary>
     ''' The AddIn object for an add-in's Connect instance, registered under progId.
     ''' </summary>
-    Public Function CreateAddIn(ByVal progId As String, ByVal connect As Object) As EnvDTE.AddIn
-        Return DteProxy.Wrap(Of EnvDTE.AddIn)(New AddInObject(progId, connect))
+    Public Function CreateAddIn(ByVal progId As String) As EnvDTE.AddIn
+        Return DteProxy.Wrap(Of EnvDTE.AddIn)(New AddInObject(progId))
     End Function
 
     ''' <summary>
@@ -102,15 +101,6 @@ Public Class Ide
     Public ReadOnly Property Navigated() As List(Of String)
         Get
             Return m_Navigated
-        End Get
-    End Property
-
-    ''' <summary>
-    ''' The kind (GUID) of the tool window activated last, or Nothing.
-    ''' </summary>
-    Public ReadOnly Property ActiveWindowKind() As String
-        Get
-            Return m_ActiveWindow
         End Get
     End Property
 
@@ -177,7 +167,7 @@ Public Class Ide
         Public ReadOnly Property MainWindow() As EnvDTE.Window
             Get
                 If m_Ide.m_MainForm Is Nothing Then m_Ide.m_MainForm = New Form With {.Text = "Stand-in IDE"}
-                Return DteProxy.Wrap(Of EnvDTE.Window)(New WindowObject(m_Ide, Nothing, m_Ide.m_MainForm.Handle))
+                Return DteProxy.Wrap(Of EnvDTE.Window)(New WindowObject(m_Ide.m_MainForm.Handle))
             End Get
         End Property
     End Class
@@ -202,12 +192,6 @@ Public Class Ide
         Public Sub New(ByVal ide As Ide)
             m_Ide = ide
         End Sub
-
-        Public ReadOnly Property Count() As Integer
-            Get
-                Return m_Ide.m_Projects.Count
-            End Get
-        End Property
 
         Public Function GetEnumerator() As IEnumerator
             Return m_Ide.m_Projects.ToArray().GetEnumerator()
@@ -315,13 +299,10 @@ Public Class Ide
 
         Public ReadOnly Property Name As String
 
-        Public Property Value() As Object
+        Public ReadOnly Property Value() As Object
             Get
                 Return m_Values(Name)
             End Get
-            Set(ByVal value As Object)
-                m_Values(Name) = value
-            End Set
         End Property
     End Class
 
@@ -340,13 +321,11 @@ Public Class Ide
     End Class
 
     Private Class AddInObject
-        Public Sub New(ByVal progId As String, ByVal connect As Object)
+        Public Sub New(ByVal progId As String)
             Me.ProgID = progId
-            [Object] = connect
         End Sub
 
         Public ReadOnly Property ProgID As String
-        Public ReadOnly Property [Object] As Object
     End Class
 
     Private Class CommandsObject
@@ -438,26 +417,23 @@ Public Class Ide
         ''' </summary>
         Public Function Item(ByVal index As Object) As EnvDTE.Window
             Dim kind As String = CStr(index)
-            If Not m_Ide.m_Windows.ContainsKey(kind) Then m_Ide.m_Windows(kind) = DteProxy.Wrap(Of EnvDTE.Window)(New WindowObject(m_Ide, kind, IntPtr.Zero))
+            If Not m_Ide.m_Windows.ContainsKey(kind) Then m_Ide.m_Windows(kind) = DteProxy.Wrap(Of EnvDTE.Window)(New WindowObject(IntPtr.Zero))
             Return m_Ide.m_Windows(kind)
         End Function
     End Class
 
     Private Class WindowObject
-        Private ReadOnly m_Ide As Ide
-
-        Public Sub New(ByVal ide As Ide, ByVal kind As String, ByVal handle As IntPtr)
-            m_Ide = ide
-            ObjectKind = kind
+        Public Sub New(ByVal handle As IntPtr)
             HWnd = handle
         End Sub
 
-        Public ReadOnly Property ObjectKind As String
         Public ReadOnly Property HWnd As IntPtr
-        Public Property Visible As Boolean = True
+        Public ReadOnly Property Visible As Boolean = True
 
+        ''' <summary>
+        ''' The stand-in's tool windows are not drawn, so there is nothing to bring forward.
+        ''' </summary>
         Public Sub Activate()
-            m_Ide.m_ActiveWindow = ObjectKind
         End Sub
     End Class
 
@@ -474,7 +450,7 @@ Public Class Ide
         Public Function Navigate(ByVal url As String, ByVal options As EnvDTE.vsNavigateOptions) As EnvDTE.Window
             m_Ide.m_Navigated.Add(url)
             Console.WriteLine("Navigate ({0}): {1}", options, url)
-            Return DteProxy.Wrap(Of EnvDTE.Window)(New WindowObject(m_Ide, EnvDTE.Constants.vsWindowKindWebBrowser, IntPtr.Zero))
+            Return DteProxy.Wrap(Of EnvDTE.Window)(New WindowObject(IntPtr.Zero))
         End Function
     End Class
 

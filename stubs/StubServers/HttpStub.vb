@@ -37,11 +37,10 @@ Public Class HttpStub
     End Function
 
     ''' <summary>
-    ''' GET or HEAD of a file under the host's folder: 200 with the file, else 404 (405 for other
-    ''' methods).
+    ''' GET of a file under the host's folder: 200 with the file, else 404 (405 for other methods).
     ''' </summary>
     Private Function ServeFile(ByVal request As HttpStubRequest) As HttpStubResponse
-        If request.Method <> "GET" AndAlso request.Method <> "HEAD" Then
+        If request.Method <> "GET" Then
             Return New HttpStubResponse(405, "Method Not Allowed", "text/plain", Encoding.ASCII.GetBytes("Method not allowed" & vbCrLf))
         End If
         Dim file As String = Path.GetFullPath(Path.Combine(Path.Combine(m_root, request.Url.Host.ToLowerInvariant()), _
@@ -49,10 +48,7 @@ Public Class HttpStub
         If Not file.StartsWith(m_root & Path.DirectorySeparatorChar) OrElse Not System.IO.File.Exists(file) Then
             Return New HttpStubResponse(404, "Not Found", "text/plain", Encoding.ASCII.GetBytes("Not found: " & request.Url.ToString() & vbCrLf))
         End If
-        Dim body As Byte() = System.IO.File.ReadAllBytes(file)
-        Dim response As New HttpStubResponse(200, "OK", ContentTypeOf(file), body)
-        response.OmitBody = request.Method = "HEAD"
-        Return response
+        Return New HttpStubResponse(200, "OK", ContentTypeOf(file), System.IO.File.ReadAllBytes(file))
     End Function
 
     Private Shared Function ContentTypeOf(ByVal file As String) As String
@@ -145,8 +141,6 @@ Public Class HttpStubResponse
     Public ContentType As String
     ''' <summary>The body bytes.</summary>
     Public Body As Byte()
-    ''' <summary>True for HEAD: the headers say the body's length but the body is not sent.</summary>
-    Public OmitBody As Boolean
 
     ''' <summary>
     ''' Makes a response with the given status line, type and body.
@@ -168,7 +162,7 @@ Public Class HttpStubResponse
             "Connection: close" & vbCrLf & vbCrLf
         Dim bytes As Byte() = Encoding.ASCII.GetBytes(head)
         stream.Write(bytes, 0, bytes.Length)
-        If Not OmitBody Then stream.Write(Body, 0, Body.Length)
+        stream.Write(Body, 0, Body.Length)
         stream.Flush()
     End Sub
 End Class

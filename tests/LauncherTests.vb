@@ -39,6 +39,12 @@ Public Class LauncherTests
         File.Delete(ConfigFile)
     End Sub
 
+    Private Shared Function NewWorkFolder(ByVal kind As String) As String
+        Dim work As String = Path.Combine(Path.GetTempPath(), "launcher-" & kind & "-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(work)
+        Return work
+    End Function
+
     Private Shared Function Ctl(ByVal form As Form, ByVal name As String) As Object
         Return form.Controls.Find(name, True)(0)
     End Function
@@ -80,8 +86,7 @@ Public Class LauncherTests
 
     <Fact>
     Public Sub RunTestsSampleDllWithScriptAndOpensReport()
-        Dim work As String = Path.Combine(Path.GetTempPath(), "launcher-run-" & Guid.NewGuid().ToString("N"))
-        Directory.CreateDirectory(work)
+        Dim work As String = NewWorkFolder("run")
         Dim dll As String = Path.Combine(work, "SampleDLL.dll")
         File.Copy(Path.Combine(LauncherFolder, "SampleDLL.dll"), dll)
         Dim log As String = Path.Combine(work, "xdg-open.log")
@@ -116,8 +121,7 @@ Public Class LauncherTests
 
     <Fact>
     Public Sub ClassModeRunsOneTestOfTheClassTemplate()
-        Dim work As String = Path.Combine(Path.GetTempPath(), "launcher-class-" & Guid.NewGuid().ToString("N"))
-        Directory.CreateDirectory(work)
+        Dim work As String = NewWorkFolder("class")
         Dim dll As String = Path.Combine(work, "SampleDLL.dll")
         File.Copy(Path.Combine(LauncherFolder, "SampleDLL.dll"), dll)
         Environment.SetEnvironmentVariable("XDG_OPEN_LOG", Path.Combine(work, "xdg-open.log"))
@@ -153,8 +157,7 @@ Public Class LauncherTests
 
     <Fact>
     Public Sub RunWithoutLicenceCertificateShowsItsMessage()
-        Dim work As String = Path.Combine(Path.GetTempPath(), "launcher-nolicence-" & Guid.NewGuid().ToString("N"))
-        Directory.CreateDirectory(work)
+        Dim work As String = NewWorkFolder("nolicence")
         Dim dll As String = Path.Combine(work, "SampleDLL.dll")
         File.Copy(Path.Combine(LauncherFolder, "SampleDLL.dll"), dll)
         InstallDemoLicence()
@@ -186,8 +189,7 @@ Public Class LauncherTests
     <InlineData("delay", "-1", "Please specify a timeout value greater than or equal to 0")>
     <InlineData("completion", "x", "Please specify a timeout value greater than or equal to 0")>
     Public Sub RunRefusesBadChoices(ByVal field As String, ByVal value As String, ByVal message As String)
-        Dim work As String = Path.Combine(Path.GetTempPath(), "launcher-check-" & Guid.NewGuid().ToString("N"))
-        Directory.CreateDirectory(work)
+        Dim work As String = NewWorkFolder("check")
         File.WriteAllText(Path.Combine(work, "notanassembly.txt"), "text")
         Dim launcher As CASTesterLauncher = OpenLauncher()
         Try

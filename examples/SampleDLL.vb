@@ -19,6 +19,7 @@ Public Class TestScript
         DenyPermissions.Add("Registry", New RegistryPermission(PermissionState.Unrestricted))
         DenyPermissions.Add("UnmanagedCode", New SecurityPermission(SecurityPermissionFlag.UnmanagedCode))
         ApplyPermissionSets.Add("Nothing", New PermissionSet(PermissionState.None))
+        utility.SetPermitOnly("Nothing")
 
         TestDescriptions.Add("FileIO", "SampleDLL without file access")
         TestDescriptions.Add("Registry", "SampleDLL without the registry")

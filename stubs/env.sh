@@ -4,6 +4,8 @@
 here=$(cd "$(dirname "${BASH_SOURCE[0]}")" && pwd)
 export MONO_IOMAP=all
 export LANG=en_US.UTF-8
+# The forms' "Microsoft Sans Serif" is drawn with Liberation Sans (stubs/fonts.conf).
+export FONTCONFIG_FILE="$here/fonts.conf"
 
 # Win32 entry-point stand-in (stubs/win32/win32.c), built when missing or older than its source;
 # each name is written to a temporary file first, as several runs may start at once.
@@ -37,7 +39,8 @@ if [ "${STUB_SERVERS:-on}" != off ] && ! { listening "$STUB_HTTP_PORT" && listen
         if ! { listening "$STUB_HTTP_PORT" && listening 25; }; then
             exe="$here/StubServers/bin/Debug/StubServers.exe"
             if [ ! -f "$exe" ] || [ -n "$(find "$here/StubServers" -maxdepth 1 -newer "$exe" -name '*.vb*')" ]; then
-                dotnet build "$here/StubServers/StubServers.vbproj" -nologo -v q -nodeReuse:false >&2 || exit 1
+                # built (and restored) without the stand-in proxy, which NuGet would take too
+                env -u http_proxy -u no_proxy dotnet build "$here/StubServers/StubServers.vbproj" -nologo -v q -nodeReuse:false >&2 || exit 1
             fi
             setsid nohup mono "$exe" "$STUB_HTTP_PORT" 25 "$here/www" "$SMTP_STUB_DIR" \
                 >/tmp/castester-stub-servers.log 2>&1 </dev/null &

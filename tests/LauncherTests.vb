@@ -84,30 +84,40 @@ Public Class LauncherTests
         Return Messages(Sub() CType(Ctl(launcher, "btnRun"), Button).PerformClick())
     End Function
 
+    'The assembly and the script typed relative to the launcher's working folder; beside the
+    'assembly, older reports with a gap at 001, which the tester takes
     <Fact>
     Public Sub RunTestsSampleDllWithScriptAndOpensReport()
         Dim work As String = NewWorkFolder("run")
-        Dim dll As String = Path.Combine(work, "SampleDLL.dll")
-        File.Copy(Path.Combine(LauncherFolder, "SampleDLL.dll"), dll)
+        Dim bin As String = Path.Combine(work, "bin")
+        Directory.CreateDirectory(bin)
+        File.Copy(Path.Combine(LauncherFolder, "SampleDLL.dll"), Path.Combine(bin, "SampleDLL.dll"))
+        File.Copy(Path.Combine(RepoRoot(), "examples/SampleDLL.cs"), Path.Combine(work, "SampleDLL.cs"))
+        For Each older As String In New String() {"CasReport002.xml", "CasReport002.htm", "CasReport003.xml", "CasReport003.htm"}
+            File.WriteAllText(Path.Combine(bin, older), "older")
+        Next
         Dim log As String = Path.Combine(work, "xdg-open.log")
         Environment.SetEnvironmentVariable("XDG_OPEN_LOG", log)
         InstallDemoLicence()
         If LoadedLicence <> Licence Then File.Copy(Licence, LoadedLicence, True)
 
         Dim launcher As CASTesterLauncher = OpenLauncher()
+        Dim current As String = Directory.GetCurrentDirectory()
         Try
+            Directory.SetCurrentDirectory(work)
             Assert.Equal("CAS/Tester Launcher - DEMO Edition", launcher.Text)
-            CType(Ctl(launcher, "cboAssembly"), ComboBox).Text = dll
+            CType(Ctl(launcher, "cboAssembly"), ComboBox).Text = "bin/SampleDLL.dll"
             CType(Ctl(launcher, "rdoScript"), RadioButton).Checked = True
-            CType(Ctl(launcher, "cboTestScript"), ComboBox).Text = Path.Combine(RepoRoot(), "examples/SampleDLL.cs")
+            CType(Ctl(launcher, "cboTestScript"), ComboBox).Text = "SampleDLL.cs"
             CType(Ctl(launcher, "chkAllowAbort"), CheckBox).Checked = False
             Dim shown As String = ClickRun(launcher)
             Assert.True(shown = "", shown)
         Finally
+            Directory.SetCurrentDirectory(current)
             launcher.Close()
         End Try
 
-        Dim report As String = Path.Combine(work, "CasReport001.htm")
+        Dim report As String = Path.Combine(bin, "CasReport001.htm")
         Assert.True(File.Exists(report))
         'the shell's open command runs on its own
         Dim waited As Integer = 0

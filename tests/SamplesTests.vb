@@ -349,13 +349,23 @@ Public Class SamplesTests
     ' ---- ReadmeEXE (011) ----
 
     <Fact> _
-    Public Sub ReadmeExeClosesAfterItsLoad()
+    Public Sub ReadmeExeOpensItsReadmeAndCloses()
         Dim exe As String = Path.Combine(Root, "011_ReadmeEXE/src/bin/Debug/ReadmeEXE.exe")
-        Assert.True(File.Exists(Path.Combine(Path.GetDirectoryName(exe), "readme.rtf")))
-        Using p As Process = Process.Start(New ProcessStartInfo("mono", Chr(34) & exe & Chr(34)) With {.UseShellExecute = False})
+        Dim readme As String = Path.Combine(Path.GetDirectoryName(exe), "readme.rtf")
+        Assert.True(File.Exists(readme))
+        Dim log As String = TempFile("")
+        Dim info As New ProcessStartInfo("mono", Chr(34) & exe & Chr(34)) With {.UseShellExecute = False}
+        info.EnvironmentVariables("XDG_OPEN_LOG") = log
+        Using p As Process = Process.Start(info)
             Assert.True(p.WaitForExit(30000))
             Assert.Equal(0, p.ExitCode)
         End Using
+        'xdg-open runs on its own
+        For waited As Integer = 1 To 100
+            If File.ReadAllText(log) <> "" Then Exit For
+            Threading.Thread.Sleep(100)
+        Next
+        Assert.Equal(readme, File.ReadAllText(log).Trim())
     End Sub
 
     ' ---- ControlSample After (015) ----

@@ -45,7 +45,6 @@ Public Class CASTesterLauncher
     ''' </summary>
     <STAThread()> _
     Public Shared Sub Main()
-        Application.EnableVisualStyles()
         Dim launcher As New CASTesterLauncher
         launcher.RunAsAddIn = False
         Application.Run(launcher)
@@ -456,36 +455,38 @@ Public Class CASTesterLauncher
 
         Dim args As New System.Text.StringBuilder
         If rdoScript.Checked Then
-            args.Append(Quote(scriptfile)).Append(" ")
+            args.Append(Quote(IO.Path.GetFullPath(scriptfile))).Append(" ")
         Else
             args.Append(Quote(ClassArg & txtClassName.Text.Trim)).Append(" ")
         End If
-        args.Append(AssemblyFileArg).Append(Quote(assemblyfile)).Append(" ")
+        args.Append(AssemblyFileArg).Append(Quote(IO.Path.GetFullPath(assemblyfile))).Append(" ")
         If testname.Length > 0 Then args.Append(Quote(TestArg & testname)).Append(" ")
         args.Append(StartTimeArg).Append(delaystart).Append(" ")
         args.Append(TestTypeArg).Append(completion).Append(" ")
         args.Append(AbortArg).Append(chkAllowAbort.Checked)
-        If chkAlternateXslt.Checked Then args.Append(" ").Append(HtmlReportArg).Append(Quote(xsltfile))
+        If chkAlternateXslt.Checked Then args.Append(" ").Append(HtmlReportArg).Append(Quote(IO.Path.GetFullPath(xsltfile)))
         If txtCommandLine.Text.Trim.Length > 0 Then args.Append(" ").Append(txtCommandLine.Text.Trim)
 
         Dim exitcode As Integer
         Dim errors As String
+        Dim output As String
         Try
             Dim info As New ProcessStartInfo(IO.Path.Combine(LauncherFolder, ExecutableName), args.ToString)
             info.UseShellExecute = False
             info.RedirectStandardError = True
+            info.RedirectStandardOutput = True
             info.WorkingDirectory = IO.Path.GetDirectoryName(IO.Path.GetFullPath(assemblyfile))
-            Me.Cursor = Cursors.WaitCursor
             Using tester As Process = Process.Start(info)
+                'Both streams are read at once, so that neither fills up while the other is read
+                Dim outputreader As Threading.Tasks.Task(Of String) = tester.StandardOutput.ReadToEndAsync()
                 errors = tester.StandardError.ReadToEnd()
+                output = outputreader.Result
                 tester.WaitForExit()
                 exitcode = tester.ExitCode
             End Using
         Catch ex As Exception
             MsgBox(ExecuteErrorPrefix & ex.Message, MsgBoxStyle.Critical, AppTitle)
             Return
-        Finally
-            Me.Cursor = Cursors.Default
         End Try
 
         If exitcode = LicenseErrorExitCode Then
@@ -498,22 +499,19 @@ Public Class CASTesterLauncher
             Return
         End If
 
-        OpenReport(IO.Path.GetDirectoryName(IO.Path.GetFullPath(assemblyfile)))
+        OpenReport(output)
     End Sub
 
     ''' <summary>
-    ''' Opens the newest report beside the assembly: in the IDE through the add-in, else through the
-    ''' shell.
+    ''' Opens the HTML page of the report the tester wrote: in the IDE through the add-in, else
+    ''' through the shell.
     ''' </summary>
-    Private Sub OpenReport(ByVal folder As String)
-        Dim index As Integer = 1
-        Dim report As String = Nothing
-        While IO.File.Exists(folder & String.Format(ReportFileFormat, index))
-            report = folder & String.Format(ReportFileFormat, index)
-            index = index + 1
-        End While
-        If report Is Nothing Then Return
-        'ReportFileFormat starts with a Windows separator
+    ''' <param name="output">What the tester printed; its last line is the report's .xml path.</param>
+    Private Sub OpenReport(ByVal output As String)
+        Dim report As String = output.TrimEnd()
+        report = report.Substring(report.LastIndexOf(ControlChars.Lf) + 1)
+        If report.Length = 0 Then Return
+        'The tester's report name starts with a Windows separator
         report = IO.Path.ChangeExtension(report.Replace(BackSlash, IO.Path.DirectorySeparatorChar), HtmExtension)
 
         If m_runAsAddIn Then

@@ -92,12 +92,11 @@ Friend Module AssertedUtilities
     End Sub
 
     ''' <summary>
-    ''' Ends the wait of a caller blocked in af(request): the pending request is dropped and the
-    ''' awaited one completes with a WatchDogException.
+    ''' Ends the wait of a caller blocked in af(request): the awaited request completes with a
+    ''' WatchDogException.
     ''' </summary>
     Friend Sub ew()
         Dim request As TestRequest = m_WaitingRequest
-        Dim pending As TestRequest = PermissionInvoker.NextRequest
 
         If request IsNot Nothing Then
             request.Error = CasTesterException.CreateException(CasTesterException.CasTestExceptionTypes.WatchDogException)

@@ -48,8 +48,6 @@ Partial Friend Class PermissionInvoker
                     Select Case request.RequestKind
                         Case 5
                             request.State = request.TargetAssembly.CreateInstance(request.MethodName)
-                        Case 6
-                            request.Handler.DynamicInvoke(request.Arguments)
                         Case 7
                             request.Target.GetType().InvokeMember(request.MethodName, request.Flags, Nothing, request.Target, request.Arguments)
                         Case 8

@@ -22,7 +22,12 @@ Partial Public Class ReadMe
             ' Keeps the trailing backslash, so the file name appends directly.
             path = path.Substring(0, path.LastIndexOf(IO.Path.DirectorySeparatorChar) + 1)
             ' Quotes keep a path with spaces as one file name.
-            System.Diagnostics.Process.Start(Chr(34) & path & file & Chr(34))
+            ' Mono does not hand a document on to the desktop's xdg-open: on Unix hosts it is started here.
+            If Environment.OSVersion.Platform = PlatformID.Unix Then
+                System.Diagnostics.Process.Start("xdg-open", Chr(34) & path & file & Chr(34))
+            Else
+                System.Diagnostics.Process.Start(Chr(34) & path & file & Chr(34))
+            End If
         Catch ex As Exception
         Finally
             Me.Enabled = True : Me.Close()

@@ -1,7 +1,7 @@
 /*
  * Stand-in for the Win32 entry points that the code declares and Mono lacks on Linux:
- *   kernel32 / Kernel32: GetTickCount, GetVolumeInformation, SetConsoleCtrlHandler
- *   user32:              GetCursorPos, RegisterWindowMessage
+ *   kernel32 / Kernel32: GetTickCount, SetConsoleCtrlHandler
+ *   user32:              GetCursorPos
  *   IPHLPAPI.DLL:        GetAdaptersInfo
  * Built (by stubs/env.sh) into stubs/win32/bin/ as libkernel32.so, libKernel32.so, libuser32.so and
  * libIPHLPAPI.DLL.so, the names Mono probes; env.sh puts that folder on LD_LIBRARY_PATH.
@@ -18,9 +18,6 @@
 #include <stdint.h>
 #include <stdlib.h>
 #include <string.h>
-#include <strings.h>
-#include <sys/stat.h>
-#include <sys/statvfs.h>
 #include <time.h>
 #include <unistd.h>
 
@@ -35,35 +32,6 @@ DWORD GetTickCount(void)
     struct timespec ts;
     clock_gettime(CLOCK_BOOTTIME, &ts);
     return (DWORD)((uint64_t)ts.tv_sec * 1000u + (uint64_t)ts.tv_nsec / 1000000u);
-}
-
-/* Fills the volume serial number (the file system id of the volume holding rootPath) and the
- * other out-values when given (no volume label; no file system name). Returns 0 if the path is
- * not found. */
-BOOL GetVolumeInformation(const char *rootPath, char *volumeName, DWORD volumeNameSize,
-                          DWORD *serialNumber, DWORD *maxComponentLength, DWORD *fileSystemFlags,
-                          char *fileSystemName, DWORD fileSystemNameSize)
-{
-    struct statvfs sv;
-    struct stat st;
-    const char *path = (rootPath && *rootPath) ? rootPath : "/";
-    if (statvfs(path, &sv) != 0 || stat(path, &st) != 0)
-        return 0;
-    if (serialNumber) {
-        uint64_t id = (uint64_t)sv.f_fsid;
-        if (id == 0)
-            id = (uint64_t)st.st_dev;
-        *serialNumber = (DWORD)(id ^ (id >> 32));
-    }
-    if (maxComponentLength)
-        *maxComponentLength = (DWORD)sv.f_namemax;
-    if (fileSystemFlags)
-        *fileSystemFlags = 0x3; /* FILE_CASE_SENSITIVE_SEARCH | FILE_CASE_PRESERVED_NAMES */
-    if (volumeName && volumeNameSize > 0)
-        volumeName[0] = 0;
-    if (fileSystemName && fileSystemNameSize > 0)
-        fileSystemName[0] = 0;
-    return 1;
 }
 
 /* Console control handlers: a signal only wakes a watcher thread (through a pipe); that thread
@@ -177,50 +145,6 @@ BOOL GetCursorPos(POINT *pt)
     pt->x = rootX;
     pt->y = rootY;
     return 1;
-}
-
-/* Registered message numbers lie in 0xC000-0xFFFF; the same name (case ignored) gives the same
- * number. The number comes from a hash of the name, so other processes get it too; a clash with
- * another name in this process moves on to the next free number. */
-#define MAX_MESSAGES 256
-static char *messageNames[MAX_MESSAGES];
-static unsigned int messageIds[MAX_MESSAGES];
-static int messageCount;
-static pthread_mutex_t messageLock = PTHREAD_MUTEX_INITIALIZER;
-
-unsigned int RegisterWindowMessage(const char *name)
-{
-    unsigned int hash = 2166136261u, id = 0;
-    const unsigned char *p;
-    int i, clash;
-    if (name == NULL || *name == 0)
-        return 0;
-    pthread_mutex_lock(&messageLock);
-    for (i = 0; i < messageCount; i++) {
-        if (strcasecmp(messageNames[i], name) == 0) {
-            id = messageIds[i];
-            break;
-        }
-    }
-    if (id == 0 && messageCount < MAX_MESSAGES) {
-        for (p = (const unsigned char *)name; *p; p++)
-            hash = (hash ^ (unsigned int)(*p >= 'A' && *p <= 'Z' ? *p + 32 : *p)) * 16777619u;
-        id = 0xC000u + hash % 0x4000u;
-        do {
-            clash = 0;
-            for (i = 0; i < messageCount; i++) {
-                if (messageIds[i] == id) {
-                    clash = 1;
-                    id = id == 0xFFFFu ? 0xC000u : id + 1;
-                    break;
-                }
-            }
-        } while (clash);
-        messageNames[messageCount] = strdup(name);
-        messageIds[messageCount++] = id;
-    }
-    pthread_mutex_unlock(&messageLock);
-    return id;
 }
 
 /* ---- IPHLPAPI.DLL ------------------------------------------------------------------------ */

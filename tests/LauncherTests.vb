@@ -278,4 +278,22 @@ Public Class LauncherTests
         End Try
     End Sub
 
+    'an older settings file without TimeOut keeps the default times
+    <Fact>
+    Public Sub SettingsWithoutTimeOutKeepTheDefaults()
+        File.WriteAllText(ConfigFile, "<RalnorixCASTester><Options><TestMethod>Script</TestMethod></Options></RalnorixCASTester>" & vbLf)
+        Dim delayStart As String = Nothing
+        Dim opener As New Threading.Thread(Sub()
+                                               Dim launcher As CASTesterLauncher = OpenLauncher()
+                                               delayStart = CType(Ctl(launcher, "txtDelayStart"), TextBox).Text
+                                               launcher.Close()
+                                           End Sub)
+        opener.IsBackground = True
+        opener.SetApartmentState(Threading.ApartmentState.STA)
+        opener.Start()
+
+        Assert.True(opener.Join(20000), "the launcher hangs reading its settings")
+        Assert.Equal("1000", delayStart)
+    End Sub
+
 End Class

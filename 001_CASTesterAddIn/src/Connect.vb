@@ -251,15 +251,15 @@ Imports System.Windows.Forms
                 oWin = applicationObject.Windows.Item("{3AE79031-E1BC-11D0-8F78-00A0C9110057}")  'server explorer
                 If oWin Is Nothing OrElse oWin.Visible = False Then
                     oWin = applicationObject.Windows.Item("{28836128-FC2C-11D2-A433-00C04F72D18A}")  'cmd window
-                    If oWin Is Nothing = False OrElse oWin.Visible = False Then
+                    If oWin Is Nothing = False AndAlso oWin.Visible Then
                         oWin.Activate()
                     Else
                         oWin = applicationObject.Windows.Item("{C9C0AE26-AA77-11D2-B3F0-0000F87570EE}")  'find result 1
-                        If oWin Is Nothing = False OrElse oWin.Visible = False Then
+                        If oWin Is Nothing = False AndAlso oWin.Visible Then
                             oWin.Activate()
                         Else
                             oWin = applicationObject.Windows.Item("{66DBA47C-61DF-11D2-AA79-00C04F990343}")  'find result 2
-                            If oWin Is Nothing = False OrElse oWin.Visible = False Then
+                            If oWin Is Nothing = False AndAlso oWin.Visible Then
                                 oWin.Activate()
                             End If
                         End If

@@ -141,8 +141,8 @@ Public Class CASTestSettings
     End Property
 
     ''' <summary>
-    ''' Common lookup for the three recent lists. An unknown list type or a negative index throws a
-    ''' plain Exception carrying one of the messages above.
+    ''' Common lookup for the three recent lists. An unknown list type or an index outside the list
+    ''' throws a plain Exception carrying one of the messages above.
     ''' </summary>
     Private Function GetFileName(ByVal index As Integer, ByVal enumIndex As FileNameTypeEnum) As String
         Dim ndxmax As Integer
@@ -166,7 +166,7 @@ Public Class CASTestSettings
                 Throw New Exception(INVALIDINDEXTYPE)
         End Select
 
-        If (index < 0) Or (index > ndxmax) Then
+        If (index < 0) Or (index >= ndxmax) Then
             Throw New Exception(INVALIDINDEX)
         End If
 
@@ -338,7 +338,7 @@ Public Class CASTestSettings
     ''' </summary>
     Private Function RemoveFile(ByVal index As Integer, ByRef count As Integer, ByVal names() As String) As Integer
 
-        If (index < 0) Or (index > count) Then
+        If (index < 0) Or (index >= count) Then
             Throw New Exception(INVALIDINDEX)
         End If
 
@@ -562,6 +562,7 @@ Public Class CASTestSettings
                 ' of reading into it.
                 If reread Then
                     xmlreader.Skip()
+                    read = Not xmlreader.EOF
                     reread = False
                 Else
                     read = xmlreader.Read()

@@ -19,7 +19,8 @@ Public Class AbortFormClass
 
     Public Shared Sub KillIt()
         If Not afm Is Nothing Then
-            afm.Close()
+            ' The form belongs to its own thread, so it is closed there.
+            afm.Invoke(New MethodInvoker(AddressOf afm.Close))
         End If
     End Sub
 

@@ -73,6 +73,7 @@ Friend Class CasReportWriter
             Try
                 xsltreader = New IO.StreamReader(commandline.AlternateXSLT)
                 stylesheet = xsltreader.ReadToEnd
+                xsltreader.Close()
             Catch ex As Exception
                 Throw CasTesterException.CreateException(CasTesterException.CasTestExceptionTypes.AltXSLMissing2, _
                     New String() {commandline.AlternateXSLT, ex.Message})
@@ -89,6 +90,7 @@ Friend Class CasReportWriter
                 Try
                     xsltreader = New IO.StreamReader(AlternateXslt)
                     stylesheet = xsltreader.ReadToEnd
+                    xsltreader.Close()
                 Catch ex As Exception
                     Trace.WriteLine(String.Format(CasTesterException.GetLocalizedString("AltXSLMissing"), AlternateXslt) & ex.Message)
                 End Try
@@ -584,7 +586,7 @@ Friend Class CasReportWriter
             ReportStream.Flush()
             ReportStream.Seek(0, IO.SeekOrigin.Begin)
             Dim ms As IO.MemoryStream = CType(ReportStream, IO.MemoryStream)
-            System.AppDomain.CurrentDomain.SetData(datakey, ms.GetBuffer)
+            System.AppDomain.CurrentDomain.SetData(datakey, ms.ToArray)
             ReportStream.Close()
             ReportStream = Nothing
         End SyncLock

@@ -142,6 +142,8 @@ Partial Friend Class PermissionInvoker
                 SecurityTestingModule.Policy.ApplyPermission.Deny()
             End If
         Catch
+            ' A test whose restrictions cannot be applied must not run with full permissions.
+            Throw
         End Try
         ' ** We do our work here:
         If SingleTest.DelegateTarget Is Nothing Then

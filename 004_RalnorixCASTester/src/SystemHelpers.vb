@@ -33,7 +33,7 @@ Module SystemHelpers
             namespaceName = ""
 
             regmatch = scrapedtokens.Match(trimmed)
-            If Not regmatch Is Nothing Then
+            If regmatch.Success Then
                 namespaceName = regmatch.Groups("Namespace").Value
                 ' An empty Namespace group means the frame is outside System., Microsoft. and
                 ' the tester, so it counts as user code and ends the search.

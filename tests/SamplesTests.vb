@@ -195,33 +195,50 @@ Public Class SamplesTests
         Using key As RegistryKey = Registry.CurrentUser.OpenSubKey(HistoryKey & "\FileHistory")
             Assert.Equal(2, CInt(key.GetValue("Count")))
         End Using
-        ' The next start reads the history back.
+        ' The next start reads the history back, and its dialog opens in the folder last picked from.
         Using f As Form = NewViewer(viewer)
             f.Show()
             Assert.Equal("&1 " & second, Recent(f, 1).Text)
             Assert.Equal("&2 " & first, Recent(f, 2).Text)
             Assert.True(Recent(f, 2).Visible)
+            Answering(Sub() Raise(f, "MenuItem2_Click"), first)
+            Assert.Equal(Path.GetDirectoryName(first), Member(Of OpenFileDialog)(f, "openFileDialog1").InitialDirectory)
         End Using
     End Sub
 
     <Theory, InlineData("010"), InlineData("009"), InlineData("009cs")> _
     Public Sub TextViewerDeletedRecentFileIsReportedAndDropped(ByVal viewer As String)
         Dim gone As String = TempFile("gone")
+        Dim gone2 As String = TempFile("gone too")
         Dim kept As String = TempFile("kept")
         File.Delete(gone)
+        File.Delete(gone2)
         Registry.CurrentUser.DeleteSubKeyTree(HistoryKey, False)
         Registry.CurrentUser.CreateSubKey(HistoryKey).SetValue("LastDir", Path.GetTempPath())
         Using key As RegistryKey = Registry.CurrentUser.CreateSubKey(HistoryKey & "\FileHistory")
-            key.SetValue("Count", 2)
+            key.SetValue("Count", 4)
             key.SetValue("1", gone)
-            key.SetValue("2", kept)
+            key.SetValue("2", gone2)
+            key.SetValue("3", kept)
+            key.SetValue("4", kept & "4")
         End Using
+        ' Entry 1 missing with four entries, then with three: the entries below move up in order.
         Using f As Form = NewViewer(viewer)
             f.Show()
             Dim messages As List(Of String) = Answering(Sub() Raise(f, "MenuRecent1_Click"))
             Assert.Equal(New String() {"The file " & gone & " no longer exists."}, messages.ToArray())
-            Assert.Equal("&1 " & kept, Recent(f, 1).Text)
-            Assert.False(Recent(f, 2).Visible)
+            Assert.Equal(New String() {"&1 " & gone2, "&2 " & kept, "&3 " & kept & "4"}, {Recent(f, 1).Text, Recent(f, 2).Text, Recent(f, 3).Text})
+            Assert.False(Recent(f, 4).Visible)
+            Answering(Sub() Raise(f, "MenuRecent1_Click"))
+            Assert.Equal(New String() {"&1 " & kept, "&2 " & kept & "4"}, {Recent(f, 1).Text, Recent(f, 2).Text})
+            Assert.False(Recent(f, 3).Visible)
+        End Using
+        ' The stored history is unchanged: entry 2 missing with four entries.
+        Using f As Form = NewViewer(viewer)
+            f.Show()
+            Answering(Sub() Raise(f, "MenuRecent2_Click"))
+            Assert.Equal(New String() {"&1 " & gone, "&2 " & kept, "&3 " & kept & "4"}, {Recent(f, 1).Text, Recent(f, 2).Text, Recent(f, 3).Text})
+            Assert.False(Recent(f, 4).Visible)
         End Using
     End Sub
 
@@ -243,6 +260,17 @@ Public Class SamplesTests
             Answering(Sub() Raise(f, "MenuItem8_Click"), target)
         End Using
         Assert.Equal("alpha" & Environment.NewLine & "beta" & Environment.NewLine, File.ReadAllText(target))
+    End Sub
+
+    'After's Save As where the file cannot be written (/proc takes no new files) says so
+    <Fact>
+    Public Sub TextViewerAfterSaveAsWhereItCannotWriteShowsMessage()
+        Using f As Form = NewViewer("009")
+            f.Show()
+            Member(Of TextBox)(f, "TextBox1").Text = "alpha"
+            Dim messages As List(Of String) = Answering(Sub() Raise(f, "MenuItem8_Click"), "/proc/samples.txt")
+            Assert.Equal(New String() {"You do not have permission to save file /proc/samples.txt"}, messages.ToArray())
+        End Using
     End Sub
 
     ' Form2 (010's, which all three viewers open) as the viewer opens it.

@@ -44,7 +44,6 @@ Public Class TextViewerForm
         openFileDialog1.Filter = "Text files (*.TXT)|*.txt|All files (*.*)|*.*"
         openFileDialog1.FilterIndex = 1
         openFileDialog1.RestoreDirectory = True
-        openFileDialog1.InitialDirectory = Application.StartupPath
 
 
         If openFileDialog1.ShowDialog() = DialogResult.OK Then
@@ -107,7 +106,8 @@ Public Class TextViewerForm
 
         'Store last directory
         regkey = maindir.CreateSubKey("SOFTWARE\Ralnorix\CASTest\TextViewer1")
-        regkey.SetValue("LastDir", openFileDialog1.InitialDirectory)
+        regkey.SetValue("LastDir", IO.Path.GetDirectoryName(openFileDialog1.FileName))
+        regkey.Close()
 
         'Now Add file name
         regkey = maindir.CreateSubKey("SOFTWARE\Ralnorix\CASTest\TextViewer1\FileHistory")
@@ -128,6 +128,7 @@ Public Class TextViewerForm
                     regkey.SetValue((pathcount + 1).ToString, MenuRecent4.Text.Substring(3, MenuRecent4.Text.Length - 3))
             End Select
         Next
+        regkey.Close()
     End Sub
 
     ''' <summary>
@@ -149,6 +150,7 @@ Public Class TextViewerForm
             Exit Sub
         Else
             openFileDialog1.InitialDirectory = regkey.GetValue("LastDir").ToString()
+            regkey.Close()
         End If
 
         regkey = maindir.OpenSubKey("SOFTWARE\Ralnorix\CASTest\TextViewer1\FileHistory")
@@ -182,6 +184,7 @@ Public Class TextViewerForm
 
             End Select
         Next
+        regkey.Close()
     End Sub
 
     Private Sub MenuItem4_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MenuItem4.Click

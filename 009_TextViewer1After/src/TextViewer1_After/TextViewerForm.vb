@@ -35,7 +35,6 @@ Partial Public Class TextViewerForm
         openFileDialog1.Filter = "Text files (*.TXT)|*.txt|All files (*.*)|*.*"
         openFileDialog1.FilterIndex = 1
         openFileDialog1.RestoreDirectory = True
-        openFileDialog1.InitialDirectory = Application.StartupPath
 
         ' ShowDialog can throw when security settings deny the file dialog, and the handler then
         ' ends without touching the list.
@@ -108,7 +107,8 @@ Partial Public Class TextViewerForm
             keyThis = Microsoft.Win32.Registry.CurrentUser
             ' Save the directory in which the user picked the file.
             keyMain = keyThis.CreateSubKey("SOFTWARE\Ralnorix\CASTest\TextViewer1")
-            keyMain.SetValue("LastDir", openFileDialog1.InitialDirectory)
+            keyMain.SetValue("LastDir", System.IO.Path.GetDirectoryName(openFileDialog1.FileName))
+            keyMain.Close()
             keyMain = keyThis.CreateSubKey("SOFTWARE\Ralnorix\CASTest\TextViewer1\FileHistory")
             ' Save the history of the previously picked files.
             keyMain.SetValue("Count", FileHistoryCount)
@@ -129,6 +129,7 @@ Partial Public Class TextViewerForm
                                                                     MenuRecent4.Text.Length - 3))
                 End Select
             Next i
+            keyMain.Close()
         End If
     End Sub
 
@@ -339,7 +340,12 @@ Partial Public Class TextViewerForm
         sat.InitialDirectory = Application.StartupPath
         If sat.ShowDialog(Me) = DialogResult.OK Then
             ' StreamWriter with only a path replaces any existing content of the file.
-            writer = New System.IO.StreamWriter(sat.FileName)
+            Try
+                writer = New System.IO.StreamWriter(sat.FileName)
+            Catch
+                MessageBox.Show("You do not have permission to save file " + sat.FileName, "TextViewer1 Error")
+                Exit Sub
+            End Try
             ' When the text box is empty, Lines is an empty array with upper bound -1, so the loop
             ' does not run and an empty file is written. WriteLine adds a line break after every
             ' line, including the last, so "a" plus a new line "b" is saved as "a", break, "b",

@@ -248,6 +248,7 @@ namespace TextViewer1_Before
 					// GetValue returns null for a missing LastDir, so ToString throws and the
 					// catch below turns off registry use.
 					openFileDialog1.InitialDirectory=OurKey.GetValue("LastDir").ToString();
+					OurKey.Close();
 					// From here on OurKey is the FileHistory key, and it stays set for the menu
 					// loop below.
 					OurKey=BaseKey.OpenSubKey(@"SOFTWARE\Ralnorix\CASTest\TextViewer1\FileHistory");
@@ -304,6 +305,7 @@ namespace TextViewer1_Before
 						}
 				}
 			}
+			if (OurKey!=null) OurKey.Close();
 		}
 
 		/// <summary>
@@ -340,17 +342,17 @@ namespace TextViewer1_Before
 					}
 					case 3:
 					{
-						MenuRecent2.Text="&2 " + MenuRecent3.Text.Substring(3,MenuRecent3.Text.Length-3);
 						MenuRecent1.Text="&1 " + MenuRecent2.Text.Substring(3,MenuRecent2.Text.Length-3);
+						MenuRecent2.Text="&2 " + MenuRecent3.Text.Substring(3,MenuRecent3.Text.Length-3);
 						MenuRecent3.Visible=false;
 						FileHistoryCount=2;
 						break;
 					}
 					case 4:
 					{
-						MenuRecent3.Text="&3 " + MenuRecent4.Text.Substring(3,MenuRecent4.Text.Length-3);
-						MenuRecent2.Text="&2 " + MenuRecent3.Text.Substring(3,MenuRecent3.Text.Length-3);
 						MenuRecent1.Text="&1 " + MenuRecent2.Text.Substring(3,MenuRecent2.Text.Length-3);
+						MenuRecent2.Text="&2 " + MenuRecent3.Text.Substring(3,MenuRecent3.Text.Length-3);
+						MenuRecent3.Text="&3 " + MenuRecent4.Text.Substring(3,MenuRecent4.Text.Length-3);
 						MenuRecent4.Visible=false;
 						FileHistoryCount=3;
 						break;
@@ -401,8 +403,8 @@ namespace TextViewer1_Before
 					}
 					case 4:
 					{
-						MenuRecent3.Text="&3 " + MenuRecent4.Text.Substring(3,MenuRecent4.Text.Length-3);
 						MenuRecent2.Text="&2 " + MenuRecent3.Text.Substring(3,MenuRecent3.Text.Length-3);
+						MenuRecent3.Text="&3 " + MenuRecent4.Text.Substring(3,MenuRecent4.Text.Length-3);
 						MenuRecent4.Visible=false;
 						FileHistoryCount=3;
 						break;
@@ -494,8 +496,6 @@ namespace TextViewer1_Before
 			openFileDialog1.Filter = "Text files (*.TXT)|*.txt|All files (*.*)|*.*" ;
 			openFileDialog1.FilterIndex = 1 ;
 			openFileDialog1.RestoreDirectory = true ;
-			// Set on every call, so the dialog always opens in the startup folder.
-			openFileDialog1.InitialDirectory=Application.StartupPath;	// Starting directory
 			RegistryKey BaseKey;
 			RegistryKey OurKey;
 			StreamReader myFile;
@@ -597,7 +597,8 @@ namespace TextViewer1_Before
 				// TextViewerForm_Load. Values numbered above Count may remain but are never read.
 				BaseKey=Registry.CurrentUser;
 				OurKey=BaseKey.CreateSubKey(@"SOFTWARE\Ralnorix\CASTest\TextViewer1");
-				OurKey.SetValue("LastDir",openFileDialog1.InitialDirectory);
+				OurKey.SetValue("LastDir",Path.GetDirectoryName(openFileDialog1.FileName));
+				OurKey.Close();
 				OurKey=BaseKey.CreateSubKey(@"SOFTWARE\Ralnorix\CASTest\TextViewer1\FileHistory");
 				OurKey.SetValue("Count",FileHistoryCount);
 				for (ii=0;ii<FileHistoryCount;ii++)
@@ -622,6 +623,7 @@ namespace TextViewer1_Before
 								}
 					}
 				}
+				OurKey.Close();
 			}
 		}
 

@@ -106,14 +106,21 @@ Public Class SamplesTests
             Dim output As String = Member(Of TextBox)(f, "TextOutput").Text
             Assert.StartsWith("You will pay $599.55 each month for 360 months.", output)
             Assert.EndsWith("Total payment is $215,838.19.", output)
-            ' The chart is drawn on the screen (CreateGraphics): its red bars are there.
+            ' The chart's red bars are on the screen, also once the picture box has been painted
+            ' again.
             Dim box As PictureBox = Member(Of PictureBox)(f, "PictureBox1")
+            box.Invalidate()
+            box.Update()
             Using shot As New Bitmap(box.Width, box.Height)
                 Using g As Graphics = Graphics.FromImage(shot)
                     g.CopyFromScreen(box.PointToScreen(Point.Empty), Point.Empty, box.Size)
                 End Using
                 Assert.Equal(Color.Red.ToArgb(), shot.GetPixel(44 + 1 + 5, 92 - 5).ToArgb())
             End Using
+            ' A rate of 0: the principal is spread over the months.
+            Member(Of TextBox)(f, "TextInterest").Text = "0"
+            Raise(f, "ButtonCalculate_Click")
+            Assert.Equal("You will pay $277.78 each month for 360 months." & vbCrLf & "Total payment is $100,000.00.", Member(Of TextBox)(f, "TextOutput").Text)
         End Using
     End Sub
 

@@ -42,9 +42,11 @@ Partial Public Class Calculate
         ' Dividing by 1200 turns an annual percent into a monthly fraction: 6 becomes 0.005.
         MonthlyInterest = Interest / 1200
         ' Annuity formula: 100000 at 6% over 30 years gives MonthlyInterest 0.005, tmp about 0.166
-        ' and a payment of about 599.55. A rate of 0 makes this 0/0, giving NaN.
+        ' and a payment of about 599.55. A rate of 0 makes this 0/0, so the principal is then
+        ' simply spread over the months.
         tmp = (1 + MonthlyInterest) ^ -NumberMonths
         MonthlyPayment = Principal * (MonthlyInterest / (1 - tmp))
+        If MonthlyInterest = 0 Then MonthlyPayment = Principal / NumberMonths
         TextOutput.Text = "You will pay " & _
             Format(MonthlyPayment, "C") & " each month for " & NumberMonths & " months."
         TextOutput.Text = TextOutput.Text + vbCrLf + "Total payment is " + _
@@ -79,8 +81,9 @@ Partial Public Class Calculate
         ' A fresh collection each run keeps earlier results from shifting the indices.
         AmortizationTable = New Collection()
 
-        ' Get graphics object.
-        Dim g As Graphics = PictureBox1.CreateGraphics()
+        ' Get graphics object: it draws on an image that the picture box keeps and repaints.
+        PictureBox1.Image = New Bitmap(PictureBox1.Width, PictureBox1.Height)
+        Dim g As Graphics = Graphics.FromImage(PictureBox1.Image)
         g.Clear(Color.LightGray)
         ' Draw y and x axes.
         g.DrawLine(pen, pt.X, pt.Y, pt.X, pt.Y - yheight)
@@ -171,6 +174,9 @@ Partial Public Class Calculate
             Debug.WriteLine(barheight.ToString)
             g.FillRectangle(New SolidBrush(Color.Red), pt.X + 1 + (barwidth + 1) * m, pt.Y - barheight, barwidth - 2, barheight)
         Next
+        font.Dispose()
+        pen.Dispose()
+        g.Dispose()
 
     End Sub
 

@@ -54,9 +54,10 @@ Partial Public Class Calculate
 
         ' This is the standard annuity payment. With 100000 at 6% for 30 years, tmp =
         ' 1.005^-360 ≈ 0.166, so the payment is 500 / 0.834 ≈ 599.55. A zero rate makes tmp 1
-        ' and the division 0/0, giving NaN.
+        ' and the division 0/0, so the principal is then simply spread over the months.
         tmp = (1 + MonthlyInterest) ^ (-NumberMonths)
         MonthlyPayment = Principal * (MonthlyInterest / (1 - tmp))
+        If MonthlyInterest = 0 Then MonthlyPayment = Principal / NumberMonths
 
         'display the results
         TextOutput.Text = "You will pay " & Format(MonthlyPayment, "C") & " each month for " & CStr(NumberMonths) & " months."
@@ -101,7 +102,9 @@ Partial Public Class Calculate
         'initialize amortization table
         AmortizationTable = New Collection
 
-        g = PictureBox1.CreateGraphics()
+        ' The chart is drawn on an image that the picture box keeps and repaints.
+        PictureBox1.Image = New Bitmap(PictureBox1.Width, PictureBox1.Height)
+        g = System.Drawing.Graphics.FromImage(PictureBox1.Image)
 
         'clean the picture box's background
         g.Clear(System.Drawing.Color.LightGray)
@@ -214,6 +217,9 @@ Partial Public Class Calculate
             g.FillRectangle(New SolidBrush(System.Drawing.Color.Red), Start.X + 1 + BarWidth * i, Start.Y - BarHeight, 10, BarHeight)
 
         Next
+        printFont.Dispose()
+        Mypen.Dispose()
+        g.Dispose()
 
     End Sub
 

@@ -226,7 +226,13 @@ namespace SampleDLL
 			mykey = Registry.LocalMachine.OpenSubKey("SOFTWARE\\Ralnorix, Inc.\\Ralnorix CAS/Tester", false);
 
 			if (mykey != null)
-				strval = mykey.GetValue("VS2003Version").ToString();
+			{
+				// A key without the value gives null, as a missing key does.
+				object version = mykey.GetValue("VS2003Version");
+				if (version != null)
+					strval = version.ToString();
+				mykey.Close();
+			}
 			else
 			{
 				// Uhoh, doesn't exist.

@@ -37,7 +37,7 @@ Imports System.Windows.Forms
     Private addInInstance As AddIn
     Private tsComand As Command
 
-    Private Shared caslist As CASTesterUI.CASTesterLauncher
+    Private Shared launcher As CASTesterUI.CASTesterLauncher
     Private Shared reportsInANewWindow As Boolean
 
     Public Sub New()
@@ -101,17 +101,17 @@ Imports System.Windows.Forms
             If (cmdName = "CASTesterAddIn.Connect.CASTesterAddIn") Then
                 ' Only one launcher: an existing form is restored if minimized and brought
                 ' forward instead of creating another.
-                If caslist Is Nothing = False Then
-                    If caslist.WindowState = FormWindowState.Minimized Then caslist.WindowState = FormWindowState.Normal
-                    caslist.Activate()
+                If launcher Is Nothing = False Then
+                    If launcher.WindowState = FormWindowState.Minimized Then launcher.WindowState = FormWindowState.Normal
+                    launcher.Activate()
                 Else
-                    caslist = New CASTesterUI.CASTesterLauncher
+                    launcher = New CASTesterUI.CASTesterLauncher
                     ' Set before Show so the form knows it is hosted in the IDE from its first
                     ' display.
-                    caslist.RunAsAddIn = True 'Tell the winform it is run as an addin
+                    launcher.RunAsAddIn = True 'Tell the winform it is run as an addin
                     handled = True
-                    applicationObject.Windows.Item("{EEFA5220-E298-11D0-8F78-00A0C9110057}").Activate() 'activate other window
-                    caslist.Show()
+                    applicationObject.Windows.Item(EnvDTE.Constants.vsWindowKindProperties).Activate() 'activate other window
+                    launcher.Show()
 
                 End If
             Else
@@ -242,23 +242,23 @@ Imports System.Windows.Forms
     Public Shared Sub ActiveOtherWindow()
         'Set focus to another window, depends on what the addin was closed from.
         Dim oWin As EnvDTE.Window
-        ' Candidates are tried in order: this window, Output, Server Explorer, Command window,
-        ' Find Results 1, Find Results 2.
-        oWin = applicationObject.Windows.Item("{EEFA5220-E298-11D0-8F78-00A0C9110057}")
+        ' Candidates are tried in order: Properties, Output, Solution Explorer, Command window,
+        ' Class View, Dynamic Help.
+        oWin = applicationObject.Windows.Item(EnvDTE.Constants.vsWindowKindProperties)
         If oWin Is Nothing Then
-            oWin = applicationObject.Windows.Item("{34E76E81-EE4A-11D0-AE2E-00A0C90FFFC3}") 'output
+            oWin = applicationObject.Windows.Item(EnvDTE.Constants.vsWindowKindOutput)
             If oWin Is Nothing OrElse oWin.Visible = False Then
-                oWin = applicationObject.Windows.Item("{3AE79031-E1BC-11D0-8F78-00A0C9110057}")  'server explorer
+                oWin = applicationObject.Windows.Item(EnvDTE.Constants.vsWindowKindSolutionExplorer)
                 If oWin Is Nothing OrElse oWin.Visible = False Then
-                    oWin = applicationObject.Windows.Item("{28836128-FC2C-11D2-A433-00C04F72D18A}")  'cmd window
+                    oWin = applicationObject.Windows.Item(EnvDTE.Constants.vsWindowKindCommandWindow)
                     If oWin Is Nothing = False AndAlso oWin.Visible Then
                         oWin.Activate()
                     Else
-                        oWin = applicationObject.Windows.Item("{C9C0AE26-AA77-11D2-B3F0-0000F87570EE}")  'find result 1
+                        oWin = applicationObject.Windows.Item(EnvDTE.Constants.vsWindowKindClassView)
                         If oWin Is Nothing = False AndAlso oWin.Visible Then
                             oWin.Activate()
                         Else
-                            oWin = applicationObject.Windows.Item("{66DBA47C-61DF-11D2-AA79-00C04F990343}")  'find result 2
+                            oWin = applicationObject.Windows.Item(EnvDTE.Constants.vsWindowKindDynamicHelp)
                             If oWin Is Nothing = False AndAlso oWin.Visible Then
                                 oWin.Activate()
                             End If
@@ -280,7 +280,7 @@ Imports System.Windows.Forms
     ''' closed form instead of creating a new one.
     ''' </summary>
     Public Shared Sub AddInFormClosing()
-        caslist = Nothing
+        launcher = Nothing
     End Sub
 
     Public Shared ReadOnly Property IDEWindow() As Integer
@@ -290,22 +290,22 @@ Imports System.Windows.Forms
         End Get
     End Property
 
-#Region "called by solutionEvent code, which forces a refresh of every project in every drive."
+#Region "called by solutionEvent code, which forces a refresh of the launcher's assembly list."
 
-    Private Sub RefreshDrives()
+    Private Sub RefreshAssemblyList()
         ' With no launcher open there is no list to refresh.
-        If caslist Is Nothing = False Then
-            'solution has been opened, closed, project added or project removed. Refresh the drive list.
-            caslist.InitAssemblyList()
+        If launcher Is Nothing = False Then
+            'solution has been opened, closed, project added or project removed. Refresh the assembly list.
+            launcher.InitAssemblyList()
         End If
     End Sub
 
     Private Sub OnProjectChanged(ByVal project As Project) Handles solutionEvents.ProjectAdded, solutionEvents.ProjectRemoved
-        RefreshDrives()
+        RefreshAssemblyList()
     End Sub
 
     Private Sub OnProjectRenamed(ByVal project As Project, ByVal oldName As String) Handles solutionEvents.ProjectRenamed
-        RefreshDrives()
+        RefreshAssemblyList()
     End Sub
 
 #End Region

@@ -265,7 +265,7 @@ End Module
 
         Public Shared Function EnumerateValidProjects() As ArrayList
             Dim aReturnList As New ArrayList
-            Dim [variant] As [Property]
+            Dim outputType As [Property]
             For Each project As EnvDTE.Project In _applicationObject.Solution.Projects
                 Dim sOutputPath As String
                 Dim sOutputFileName As String
@@ -279,12 +279,12 @@ End Module
                     ' Item throws for a project without an OutputType property. Such projects are
                     ' treated as having no build output and are skipped.
                     Try
-                        [variant] = projProperties.Item("OutputType")
+                        outputType = projProperties.Item("OutputType")
                     Catch ex As Exception
-                        [variant] = Nothing
+                        outputType = Nothing
                     End Try
 
-                    If [variant] IsNot Nothing Then
+                    If outputType IsNot Nothing Then
                         sOutputPath = project.ConfigurationManager.ActiveConfiguration.Properties.Item("OutputPath").Value.ToString
                         sOutputFileName = project.Properties.Item("OutputFileName").Value.ToString
                         ' A path with no colon, or one at index 0, is taken as relative to the
@@ -383,7 +383,7 @@ End Module
                 If objWindow Is Nothing OrElse Not objWindow.Visible Then
                     objWindow = _applicationObject.Windows.Item(EnvDTE.Constants.vsWindowKindSolutionExplorer)
                     If objWindow Is Nothing OrElse Not objWindow.Visible Then
-                        objWindow = _applicationObject.Windows.Item("{28836128-FC2C-11D2-A433-00C04F72D18A}")
+                        objWindow = _applicationObject.Windows.Item(EnvDTE.Constants.vsWindowKindCommandWindow)
                         If objWindow IsNot Nothing AndAlso objWindow.Visible Then
                             objWindow.Activate()
                         Else
@@ -391,7 +391,7 @@ End Module
                             If objWindow IsNot Nothing AndAlso objWindow.Visible Then
                                 objWindow.Activate()
                             Else
-                                objWindow = _applicationObject.Windows.Item("{66DBA47C-61DF-11D2-AA79-00C04F990343}")
+                                objWindow = _applicationObject.Windows.Item(EnvDTE.Constants.vsWindowKindDynamicHelp)
                                 If objWindow IsNot Nothing AndAlso objWindow.Visible Then
                                     objWindow.Activate()
                                 End If
@@ -439,7 +439,7 @@ End Module
             InitAssemblyList()
         End Sub
 
-        Private Sub solutionEvents_ProjectItemRenamed(ByVal Project As EnvDTE.Project, ByVal OldName As String) Handles solutionEvents.ProjectRenamed
+        Private Sub solutionEvents_ProjectRenamed(ByVal Project As EnvDTE.Project, ByVal OldName As String) Handles solutionEvents.ProjectRenamed
             InitAssemblyList()
 
         End Sub

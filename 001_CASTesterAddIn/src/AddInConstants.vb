@@ -38,7 +38,7 @@ Module AddInConstants
     Friend Const TimeoutSwitch As String = "/TT="
     Friend Const AssemblyFileSwitch As String = "/AF "
     Friend Const HtmlReportSwitch As String = "/HR "
-    Friend Const ResultSwitch As String = "/AR="
+    Friend Const AllowAbortSwitch As String = "/AR="
     ''' <summary>
     ''' Filters are description|pattern pairs joined by "|", with patterns within one pair split by
     ''' ";".

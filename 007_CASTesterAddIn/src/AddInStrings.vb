@@ -44,7 +44,7 @@ Friend Module AddInStrings
     Friend Const TimeoutSwitch As String = "/TT="
     Friend Const AssemblyFileSwitch As String = "/AF "
     Friend Const HtmlReportSwitch As String = "/HR "
-    Friend Const AlternateReportSwitch As String = "/AR="
+    Friend Const AllowAbortSwitch As String = "/AR="
 
 
     'Dialog Options constants

@@ -63,7 +63,7 @@ Module AppStrings
     Friend Const StartTimeArg As String = "/ST="
     Friend Const ClassArg As String = "/CL="
     Friend Const TestArg As String = "/TE="
-    Friend Const TestTypeArg As String = "/TT="
+    Friend Const TestTimeoutArg As String = "/TT="
     Friend Const AssemblyFileArg As String = "/AF "
     Friend Const HtmlReportArg As String = "/HR "
     Friend Const AbortArg As String = "/AR="
@@ -112,7 +112,7 @@ Module AppStrings
     Friend Const AddInPlacementErrorPrefix As String = "Error in placing Addin for CAS/Tester: "
     Friend Const ReportOpenErrorPrefix As String = "Could not open report file "
     Friend Const ReportMissingMessage As String = "Report file missing"
-    Friend Const FileOpenErrorMessage As String = "Error opening file"
+    Friend Const FileOpenErrorTitle As String = "Error opening file"
     Friend Const NoResourcesDescription As String = "Denies all resources. Execution not blocked."
 
 End Module

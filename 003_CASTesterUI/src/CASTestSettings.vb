@@ -68,7 +68,7 @@ Public Class CASTestSettings
     Private mbOutputInNewWindow As Boolean
     Private mbAlternateXSLT As Boolean
     Private mxsltcount As Integer
-    Private mmxsltmaxsize As Integer
+    Private mxsltmaxsize As Integer
     Private mxsltfilenames() As String
     Private mstcommandline As String
     Private Const DEFDELAYSTART As Integer = 1000
@@ -84,12 +84,12 @@ Public Class CASTestSettings
 
         mfnmaxsize = ARRAYGROWSIZE
         mtsnmaxsize = ARRAYGROWSIZE
-        mmxsltmaxsize = ARRAYGROWSIZE
+        mxsltmaxsize = ARRAYGROWSIZE
         ' ReDim takes an upper bound, so each array holds maxsize + 1 slots. Only indices 0 to
         ' count - 1 hold names.
         ReDim mfilenames(mfnmaxsize)
         ReDim mtestscriptnames(mtsnmaxsize)
-        ReDim mxsltfilenames(mmxsltmaxsize)
+        ReDim mxsltfilenames(mxsltmaxsize)
 
         mtestmethod = TestMethodEnum.TESTCLASS
         mruntype = RunTypeEnum.RUNALLTEST
@@ -291,7 +291,7 @@ Public Class CASTestSettings
 
     End Function
     Friend Function AddXsltFileName(ByVal xsltfilename As String) As Integer
-        Return InsertFile(xsltfilename, mxsltcount, mmxsltmaxsize, mxsltfilenames)
+        Return InsertFile(xsltfilename, mxsltcount, mxsltmaxsize, mxsltfilenames)
 
     End Function
     ''' <summary>
@@ -330,7 +330,7 @@ Public Class CASTestSettings
         Return InsertFile(testscript, index, mtsncount, mtsnmaxsize, mtestscriptnames)
     End Function
     Public Function InsertXSLTFileName(ByVal xsltfilename As String, ByVal index As Integer) As Integer
-        Return InsertFile(xsltfilename, index, mxsltcount, mmxsltmaxsize, mxsltfilenames)
+        Return InsertFile(xsltfilename, index, mxsltcount, mxsltmaxsize, mxsltfilenames)
     End Function
     ''' <summary>
     ''' The array is never reallocated here, so ByVal is enough: element assignments land in the
@@ -379,7 +379,7 @@ Public Class CASTestSettings
 
     End Sub
     Public Sub RemoveAllXSLTFileName()
-        ReDim mxsltfilenames(mmxsltmaxsize)
+        ReDim mxsltfilenames(mxsltmaxsize)
         mxsltcount = 0
 
     End Sub

@@ -462,7 +462,7 @@ Public Class CASTesterLauncher
         args.Append(AssemblyFileArg).Append(Quote(IO.Path.GetFullPath(assemblyfile))).Append(" ")
         If testname.Length > 0 Then args.Append(Quote(TestArg & testname)).Append(" ")
         args.Append(StartTimeArg).Append(delaystart).Append(" ")
-        args.Append(TestTypeArg).Append(completion).Append(" ")
+        args.Append(TestTimeoutArg).Append(completion).Append(" ")
         args.Append(AbortArg).Append(chkAllowAbort.Checked)
         If chkAlternateXslt.Checked Then args.Append(" ").Append(HtmlReportArg).Append(Quote(IO.Path.GetFullPath(xsltfile)))
         If txtCommandLine.Text.Trim.Length > 0 Then args.Append(" ").Append(txtCommandLine.Text.Trim)
@@ -527,7 +527,7 @@ Public Class CASTesterLauncher
                     Process.Start(report)
                 End If
             Catch ex As Exception
-                MsgBox(ReportOpenErrorPrefix & report & ": " & ex.Message, MsgBoxStyle.Exclamation, FileOpenErrorMessage)
+                MsgBox(ReportOpenErrorPrefix & report & ": " & ex.Message, MsgBoxStyle.Exclamation, FileOpenErrorTitle)
             End Try
         End If
     End Sub

@@ -127,20 +127,19 @@ Partial Public Class Calculate
         ' Write x-axis labels.
         Dim m As Integer
         ' Draw tick marks.
-        For m = 0 To 19
+        For m = 0 To NumBars - 1
             g.DrawLine(New Pen(Color.Black), pt.X + (m * (barwidth + barspace)), pt.Y, pt.X + (m * (barwidth + barspace)), pt.Y + 2)
         Next
-        For m = 0 To 19 Step 2
+        For m = 0 To NumBars - 1 Step 2
             ' Labels every other bar with its starting month; for 360 months, m=2 shows 36.
-            g.DrawString(System.Convert.ToInt32(NumberMonths * (m / 20.0)).ToString, font, Brushes.DarkGreen, pt.X + (m * (barwidth + barspace)) - 3, 93)
+            g.DrawString(System.Convert.ToInt32(NumberMonths * (m / NumBars)).ToString, font, Brushes.DarkGreen, pt.X + (m * (barwidth + barspace)) - 3, 93)
         Next
 
         ' Create amortization table
         currentPrincipal = Principal
-        Dim numPayments As Integer = CType(NumberMonths, Integer)
         ' The loop runs NumberMonths+1 times because the bar loop below reads up to item
         ' NumberMonths+1 of this 1-based Collection.
-        For i = 1 To numPayments + 1
+        For i = 1 To CInt(NumberMonths) + 1
             monthlyInterestAmount = currentPrincipal * MonthlyInterest
             monthlyPrincipal = MonthlyPayment - monthlyInterestAmount
             newPrincipal = currentPrincipal - monthlyPrincipal
@@ -158,12 +157,12 @@ Partial Public Class Calculate
         Dim count As Integer
         Dim avg As Double
         Dim barheight As Integer
-        For m = 0 To 19
+        For m = 0 To NumBars - 1
             sum = 0.0
             count = 0
             ' VB rounds the Double bounds to Integer, and each bucket includes both ends, so a
             ' boundary month counts in two bars; for 360 months bar m covers months 18m to 18m+18.
-            For i = m / 20.0 * NumberMonths To (m + 1) / 20 * NumberMonths
+            For i = m / NumBars * NumberMonths To (m + 1) / NumBars * NumberMonths
                 sum = sum + CType(AmortizationTable(i + 1), AmortizationMonth).BalanceOfPrincipal
                 count = count + 1
             Next
@@ -172,7 +171,7 @@ Partial Public Class Calculate
             ' rounds it.
             barheight = avg / Principal * yheight
             Debug.WriteLine(barheight.ToString)
-            g.FillRectangle(New SolidBrush(Color.Red), pt.X + 1 + (barwidth + 1) * m, pt.Y - barheight, barwidth - 2, barheight)
+            g.FillRectangle(New SolidBrush(Color.Red), pt.X + 1 + (barwidth + barspace) * m, pt.Y - barheight, barwidth - 2, barheight)
         Next
         font.Dispose()
         pen.Dispose()

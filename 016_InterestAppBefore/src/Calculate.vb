@@ -71,9 +71,9 @@ Partial Public Class Calculate
 
     Private Sub Amortize()
         Dim MonthlyPrincipal As Double = 0
-        Dim Interest As Double = 0
+        Dim InterestAmount As Double = 0
         Dim BalanceOfPrincipal As Double = 0
-        Dim Text As String
+        Dim LabelText As String
         Dim BarWidth As Integer = 13
         Dim LineSpacing As Integer = 21
         Dim Mypen As New Pen(System.Drawing.Color.Black)
@@ -81,7 +81,7 @@ Partial Public Class Calculate
         Dim Start As System.Drawing.Point
 
         Dim Height As Integer
-        Dim Width As Integer
+        Dim ScaleHeight As Integer
         Dim ScaleWidth As Integer
 
         Dim MonthNum As Integer
@@ -94,7 +94,7 @@ Partial Public Class Calculate
 
         'position original top and right corner for first bar
         Height = PictureBox1.Height - Start.Y 'height of bar
-        Width = 84
+        ScaleHeight = 84
         ScaleWidth = 260 'prepare scale for length of the month bar
 
         Dim g As System.Drawing.Graphics
@@ -110,7 +110,7 @@ Partial Public Class Calculate
         g.Clear(System.Drawing.Color.LightGray)
 
         'draw x and y axes
-        g.DrawLine(Mypen, Start.X, Start.Y, Start.X, Start.Y - Width)
+        g.DrawLine(Mypen, Start.X, Start.Y, Start.X, Start.Y - ScaleHeight)
 
         g.DrawLine(Mypen, Start.X, Start.Y, Start.X + ScaleWidth, Start.Y)
 
@@ -120,50 +120,50 @@ Partial Public Class Calculate
         ' Below 1000 the label shows whole units. Below a million it shows thousands with "k",
         ' for example 250000 as "$250k". Above that it shows millions with one decimal.
         If Principal < 1000 Then
-            Text = "$" & Convert.ToInt32(Principal).ToString()
+            LabelText = "$" & Convert.ToInt32(Principal).ToString()
         Else
             If Principal < 1000000 Then
-                Text = "$" & Convert.ToInt32(Principal / 1000).ToString() & "k"
+                LabelText = "$" & Convert.ToInt32(Principal / 1000).ToString() & "k"
             Else
-                Text = "$" & Format(Principal / 1000000, "###.#") & "m"
+                LabelText = "$" & Format(Principal / 1000000, "###.#") & "m"
             End If
         End If
 
-        g.DrawString(Text, printFont, System.Drawing.Brushes.Blue, 1, 2)
+        g.DrawString(LabelText, printFont, System.Drawing.Brushes.Blue, 1, 2)
 
         BalanceOfPrincipal = Principal / 2
 
         If BalanceOfPrincipal < 1000 Then
-            Text = "$" & Convert.ToInt32(BalanceOfPrincipal).ToString()
+            LabelText = "$" & Convert.ToInt32(BalanceOfPrincipal).ToString()
         Else
             If BalanceOfPrincipal < 1000000 Then
-                Text = "$" & Convert.ToInt32(BalanceOfPrincipal / 1000).ToString() & "k"
+                LabelText = "$" & Convert.ToInt32(BalanceOfPrincipal / 1000).ToString() & "k"
             Else
-                Text = "$" & Format(BalanceOfPrincipal / 1000000, "###.#") & "m"
+                LabelText = "$" & Format(BalanceOfPrincipal / 1000000, "###.#") & "m"
             End If
         End If
 
-        g.DrawString(Text, printFont, System.Drawing.Brushes.Blue, 1, 41)
+        g.DrawString(LabelText, printFont, System.Drawing.Brushes.Blue, 1, 41)
 
         g.DrawString("$0", printFont, System.Drawing.Brushes.Blue, 1, 79)
 
         g.DrawString("Month", printFont, System.Drawing.Brushes.DarkGreen, 1, 93)
 
         For x As Integer = 0 To 4
-            ' Five ticks 21 px apart span 0 to 84 px, matching Width.
+            ' Five ticks 21 px apart span 0 to 84 px, matching ScaleHeight.
             g.DrawLine(New Pen(System.Drawing.Color.Black), Start.X - 2, Start.Y - x * LineSpacing, Start.X, Start.Y - x * LineSpacing)
         Next
 
-        For x As Integer = 0 To 19
+        For x As Integer = 0 To NumBars - 1
             ' Twenty ticks 13 px apart span 260 px, matching ScaleWidth, one tick per bar.
             g.DrawLine(New Pen(System.Drawing.Color.Black), Start.X + x * BarWidth, Start.Y, Start.X + x * BarWidth, Start.Y + 2)
         Next
 
         'print extreme values of X axis scale (time)
-        For x As Integer = 0 To 19 Step 2
+        For x As Integer = 0 To NumBars - 1 Step 2
             ' Tick x stands for month N*x/20, and only every second tick is labelled. With 360
             ' months the labels read 0, 36, 72, and so on.
-            g.DrawString(Convert.ToInt32(NumberMonths * (x / 20)).ToString(), printFont, System.Drawing.Brushes.DarkGreen, Start.X + x * BarWidth - 3, 93)
+            g.DrawString(Convert.ToInt32(NumberMonths * (x / NumBars)).ToString(), printFont, System.Drawing.Brushes.DarkGreen, Start.X + x * BarWidth - 3, 93)
         Next
 
         BalanceOfPrincipal = Principal
@@ -171,8 +171,8 @@ Partial Public Class Calculate
         'fill in the amortization table
         For MonthNum = 1 To CInt(NumberMonths) + 1
 
-            Interest = BalanceOfPrincipal * MonthlyInterest
-            MonthlyPrincipal = MonthlyPayment - Interest
+            InterestAmount = BalanceOfPrincipal * MonthlyInterest
+            MonthlyPrincipal = MonthlyPayment - InterestAmount
             TempPrincipal = BalanceOfPrincipal - MonthlyPrincipal
 
             'Add new entries to the collection
@@ -192,17 +192,17 @@ Partial Public Class Calculate
         Dim NumMonthsPerBar As Integer
         Dim i, j As Integer
 
-        For i = 0 To 19
+        For i = 0 To NumBars - 1
 
             NumOfMonths = 0
             TempPrincipal = 0
 
-            Debug.WriteLine("AmortizationTable count is " & AmortizationTable.Count.ToString & ", first j is " & CInt(i / 20 * NumberMonths).ToString)
+            Debug.WriteLine("AmortizationTable count is " & AmortizationTable.Count.ToString & ", first j is " & CInt(i / NumBars * NumberMonths).ToString)
 
             ' Bar i averages months CInt(i/20*N) through CInt((i+1)/20*N), inclusive at both
             ' ends, so neighbouring bars share their boundary month. The Collection is
             ' 1-based, hence j + 1. With N = 360, bar 0 averages j = 0 to 18.
-            For j = CInt(i / 20 * NumberMonths) To CInt((i + 1) / 20 * NumberMonths)
+            For j = CInt(i / NumBars * NumberMonths) To CInt((i + 1) / NumBars * NumberMonths)
                 'average for fewer months
                 TempPrincipal = TempPrincipal + CType(AmortizationTable.Item(j + 1), AmortizationMonth).BalanceOfPrincipal
                 NumOfMonths = NumOfMonths + 1
@@ -211,9 +211,9 @@ Partial Public Class Calculate
             Debug.WriteLine("j is " & j.ToString & ", i is " & i.ToString)
 
             MonthlyPrincipalLeft = TempPrincipal / NumOfMonths
-            ' The full principal maps to Width (84 px), the same length as the y axis. A
+            ' The full principal maps to ScaleHeight (84 px), the same length as the y axis. A
             ' balance of half the principal gives a 42 px bar.
-            BarHeight = CInt(MonthlyPrincipalLeft / Principal * Width)
+            BarHeight = CInt(MonthlyPrincipalLeft / Principal * ScaleHeight)
             g.FillRectangle(New SolidBrush(System.Drawing.Color.Red), Start.X + 1 + BarWidth * i, Start.Y - BarHeight, 10, BarHeight)
 
         Next

@@ -1,11 +1,11 @@
 Public Class ControlSample_Before
     Private Declare Auto Function SetWindowText Lib "user32" (ByVal hWnd As Int32, ByVal lpString As String) As Int32
     Public Sub Test(Optional ByVal SetName As Boolean = True)
-        Dim arggg As New System.EventArgs
+        Dim e As New System.EventArgs
         ' With SetName False, the caption already stored is used unchanged.
         If SetName = True Then NewName = "New caption for window"
 
-        ControlSample_Before_Click(Nothing, arggg)
+        ControlSample_Before_Click(Nothing, e)
 
     End Sub
     Private Sub MainButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MainButton.Click

@@ -55,11 +55,11 @@ Public Class Form2
     Private Sub ButtonThread_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ButtonThread.Click
         Dim t As New SimpleThread
         Dim ts As ThreadStart
-        Dim ly As Thread
+        Dim newThread As Thread
         ts = New ThreadStart(AddressOf t.RunThread)
         ' A new Thread is a foreground thread by default, so while RunThread runs it keeps the
         ' process alive after the forms close.
-        ly = New Thread(ts)
-        ly.Start()
+        newThread = New Thread(ts)
+        newThread.Start()
     End Sub
 End Class

@@ -31,8 +31,8 @@ namespace SampleConsoleApp
             switch(nEnum)
             {
                 case 0:
-                    PrintDocument v = new PrintDocument();
-                    Console.WriteLine("Print Pages " + v.PrinterSettings.Copies.ToString());
+                    PrintDocument printDoc = new PrintDocument();
+                    Console.WriteLine("Print Pages " + printDoc.PrinterSettings.Copies.ToString());
                     break;
                 case 1:
                     RegistryKey lPrepRegKey=Registry.LocalMachine.OpenSubKey("SOFTWARE\\Microsoft\\VisualStudio\\7.0",false);
@@ -57,7 +57,6 @@ namespace SampleConsoleApp
                 case 3:
                     String lAssemblyFile;
                     System.IO.TextReader lTextReader;
-                    lAssemblyFile = null;
                     lAssemblyFile = System.Windows.Forms.Application.ExecutablePath;
                     // Each LastIndexOf cut drops one trailing path segment: for
                     // C:\proj\bin\Debug\app.exe this gives C:\proj\bin\Debug, then C:\proj\bin,

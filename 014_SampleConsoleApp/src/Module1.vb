@@ -88,8 +88,8 @@ Namespace SampleConsoleApp
                     'which fills a POINT structure with x and y coordinates.
                     'To run this sample type the following at the command line:  AccessWin32 4
                     Dim p As POINT
-                    Dim i As Boolean
-                    i = GetCursorPos(p)
+                    Dim result As Boolean
+                    result = GetCursorPos(p)
                     Console.WriteLine("Mouse Coordinates: x=" + p.x.ToString() + ", y=" + p.y.ToString())
 
                 Case Else

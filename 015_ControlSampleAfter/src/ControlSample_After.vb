@@ -47,7 +47,7 @@ Public Class ControlSample_After
     End Property
 
     Private Sub ControlSample_After_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Click
-        Dim Bytes As Integer
+        Dim result As Integer
 
         'First a print statment to show you when the control within this assembly should
         ' be called
@@ -57,7 +57,7 @@ Public Class ControlSample_After
         ' throwing leaves the form's Text property untouched.
         Try
             'call API to change the parent window / form caption
-            Bytes = SetWindowText(Me.ParentForm.Handle.ToInt32, winname)
+            result = SetWindowText(Me.ParentForm.Handle.ToInt32, winname)
         Catch
             'this code will only execute if the call to SetWindowText throws
             Me.ParentForm.Text = winname

@@ -331,19 +331,19 @@ Partial Public Class TextViewerForm
     End Sub
 
     Private Sub MenuItem8_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MenuItem8.Click
-        Dim sat As New SaveFileDialog()
+        Dim saveDialog As New SaveFileDialog()
         Dim writer As System.IO.StreamWriter
         Dim i As Integer
-        sat.Filter = "Text files (*.TXT)|*.txt|All files (*.*)|*.*"
-        sat.FilterIndex = 1
-        sat.RestoreDirectory = True
-        sat.InitialDirectory = Application.StartupPath
-        If sat.ShowDialog(Me) = DialogResult.OK Then
+        saveDialog.Filter = "Text files (*.TXT)|*.txt|All files (*.*)|*.*"
+        saveDialog.FilterIndex = 1
+        saveDialog.RestoreDirectory = True
+        saveDialog.InitialDirectory = Application.StartupPath
+        If saveDialog.ShowDialog(Me) = DialogResult.OK Then
             ' StreamWriter with only a path replaces any existing content of the file.
             Try
-                writer = New System.IO.StreamWriter(sat.FileName)
+                writer = New System.IO.StreamWriter(saveDialog.FileName)
             Catch
-                MessageBox.Show("You do not have permission to save file " + sat.FileName, "TextViewer1 Error")
+                MessageBox.Show("You do not have permission to save file " + saveDialog.FileName, "TextViewer1 Error")
                 Exit Sub
             End Try
             ' When the text box is empty, Lines is an empty array with upper bound -1, so the loop

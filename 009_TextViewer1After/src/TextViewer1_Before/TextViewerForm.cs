@@ -276,12 +276,12 @@ namespace TextViewer1_Before
 							// Each entry's text is a three-character "&n " mnemonic prefix plus
 							// the path. Every handler strips the prefix with Substring(3,
 							// Length-3).
-							MenuRecent1.Text="&1 " + OurKey.GetValue((i+1).ToString()).ToString();;
+							MenuRecent1.Text="&1 " + OurKey.GetValue((i+1).ToString()).ToString();
 							MenuRecent1.Enabled=true;
 							break;
 						}
 					case 1:{
-							MenuRecent2.Text="&2 " + OurKey.GetValue((i+1).ToString()).ToString();;
+							MenuRecent2.Text="&2 " + OurKey.GetValue((i+1).ToString()).ToString();
 							// MenuRecent1 is always visible and is only disabled when the list is
 							// empty. Entries 2 to 4 are hidden instead.
 							MenuRecent1.Enabled=true;
@@ -289,13 +289,13 @@ namespace TextViewer1_Before
 							break;
 						}
 					case 2 :{
-							MenuRecent3.Text="&3 " + OurKey.GetValue((i+1).ToString()).ToString();;
+							MenuRecent3.Text="&3 " + OurKey.GetValue((i+1).ToString()).ToString();
 							MenuRecent1.Enabled=true;
 							MenuRecent3.Visible=true;
 							break;
 						}
 					case 3:{
-							MenuRecent4.Text="&4 " + OurKey.GetValue((i+1).ToString()).ToString();;
+							MenuRecent4.Text="&4 " + OurKey.GetValue((i+1).ToString()).ToString();
 							MenuRecent1.Enabled=true;
 							MenuRecent4.Visible=true;
 							break;

@@ -21,7 +21,7 @@ namespace SampleDLL
 		/// Static, so every instance shares one counter and each constructor overwrites it for all
 		/// instances.
 		/// </summary>
-		private static int m_flags;
+		private static int m_internalValue;
 		
 		// Win32 API Call.
 		[DllImport("Kernel32", CharSet=CharSet.Auto, SetLastError=true)]
@@ -44,39 +44,39 @@ namespace SampleDLL
 		}
 		public SampleDLLClass()
 		{
-			m_flags = 5;
+			m_internalValue = 5;
 		}
 
 		public SampleDLLClass(int initialvalue)
 		{
-			m_flags = initialvalue;
+			m_internalValue = initialvalue;
 		}
 
 		public void Clear()
 		{
-			m_flags = 0;
+			m_internalValue = 0;
 		}
 
 		public int GetInternalValue()
 		{
-			return m_flags;
+			return m_internalValue;
 		}
 
 		public static void PubSharedSubClear()
 		{
-			m_flags = 0;
+			m_internalValue = 0;
 		}
 
 		private static void PrivInternalIncrement()
 		{
 			// This function shouldn't be callable.
-			m_flags = checked(m_flags + 16);
+			m_internalValue = checked(m_internalValue + 16);
 			return;
 		}
 
 		public void PubSmallInternalIncrement()
 		{
-			m_flags = checked(m_flags + 1);
+			m_internalValue = checked(m_internalValue + 1);
 			return;
 		}
 
@@ -106,7 +106,7 @@ namespace SampleDLL
 		{
 			// checked makes an int overflow throw OverflowException instead of wrapping; the value
 			// is then left unchanged.
-			m_flags = checked(m_flags + valtoadd);
+			m_internalValue = checked(m_internalValue + valtoadd);
 			return;
 		}
 
@@ -116,7 +116,7 @@ namespace SampleDLL
 			Clear();
 			PrivInternalIncrement();
 			PubSmallInternalIncrement();
-			m_flags = checked(m_flags + PubSharedRetInt());
+			m_internalValue = checked(m_internalValue + PubSharedRetInt());
 			// Result is 0 + 16 + 1 + 15 + 4096 = 4128, and it becomes the new shared value.
 			PubAddInternal(4096);
 			return (GetInternalValue());
@@ -188,7 +188,7 @@ namespace SampleDLL
 			// OpenWrite creates a missing file but does not truncate, so only the first byte is
 			// replaced.
 			FileStream fswrt = File.OpenWrite(internal_filename);
-			ubresult[0] = (byte)100;
+			ubresult[0] = 100;
 			fswrt.Write(ubresult, 0, 1);//write byte
 			fswrt.Close();
 			return (true);
@@ -248,7 +248,7 @@ namespace SampleDLL
 			EventLogEntry myentry;
 
 			// An empty log makes the index -1, which throws.
-			myentry = mysrc.Entries[checked(mysrc.Entries.Count - 1)];
+			myentry = mysrc.Entries[mysrc.Entries.Count - 1];
 			return (myentry.Message);
 		}
 

@@ -22,7 +22,7 @@ Friend Class CasReportWriter
     Private Const TypeAttributename As String = "Type"
     Private Const AttributeNodeName As String = "PermissionAttribute"
     Private Const NameAttributeName As String = "Name"
-    Friend _testAssemblyPath As String
+    Friend _scriptAssemblyPath As String
 
     ''' <summary>
     ''' Gets the filename in use as a report file
@@ -182,9 +182,9 @@ Friend Class CasReportWriter
         ' Drops everything before the last occurrence of the executable name, along with a
         ' quote right after it. For example, "C:\Tools\Ralnorix.CASTester.exe" /x becomes
         ' Ralnorix.CASTester.exe /x.
-        Dim demoCommandLine As String = System.Text.RegularExpressions.Regex.Replace(commandline.OriginalCommandLine, "(.*)((?i:ralnorix.castester11.exe))(""?)", "$2")
+        Dim shownCommandLine As String = System.Text.RegularExpressions.Regex.Replace(commandline.OriginalCommandLine, "(.*)((?i:ralnorix.castester11.exe))(""?)", "$2")
         XmlTestNode.AppendChild(ReportDocument.CreateTextNode( _
-            demoCommandLine))
+            shownCommandLine))
         TestsNode.AppendChild(XmlTestNode)
 
         If SpareFlag Then
@@ -290,16 +290,16 @@ Friend Class CasReportWriter
 
         'Some dueling is necessary as the testname and the exception might contain strings to localize.
         Dim descriptiontext As String                   ' Description of what was being tested
-        Dim node4 As XmlNode
+        Dim resultNode As XmlNode
 
         descriptiontext = CasTesterException.GetLocalizedString(testname)
-        node4 = ReportDocument.CreateElement("TestResult")
-        node4.Attributes.Append(CreateAttribute("TestDescription", descriptiontext))
+        resultNode = ReportDocument.CreateElement("TestResult")
+        resultNode.Attributes.Append(CreateAttribute("TestDescription", descriptiontext))
 
         ' A Nothing comment adds no Comment element.
         If Not comment Is Nothing Then
             'Record the exceptions generated
-            node4.AppendChild(CreateTextElement("Comment", CasTesterException.GetLocalizedString(comment)))
+            resultNode.AppendChild(CreateTextElement("Comment", CasTesterException.GetLocalizedString(comment)))
         End If
 
         Dim ProcessedEx As Exception = ex
@@ -307,10 +307,10 @@ Friend Class CasReportWriter
         ' Each exception in the inner chain becomes a sibling Exception element, outermost
         ' first.
         While Not ProcessedEx Is Nothing
-            node4.AppendChild(BuildExceptionNode(ProcessedEx))
+            resultNode.AppendChild(BuildExceptionNode(ProcessedEx))
             ProcessedEx = ProcessedEx.InnerException()
         End While
-        Return node4
+        Return resultNode
     End Function
 
     ''' <summary>
@@ -321,35 +321,35 @@ Friend Class CasReportWriter
 
         Dim XTestlist As XmlNodeList
         Dim XTest As XmlNode
-        Dim XNewTest As XmlNode
-        Dim XTestDescription As XmlNode
-        Dim XTestResult As XmlNode
+        Dim XSummaryLine As XmlNode
+        Dim XResult As XmlNode
+        Dim XSummary As XmlNode
 
         XTestlist = ReportDocument.GetElementsByTagName("Test")
         If XTestlist.Count = 0 Then
             Return
         End If
 
-        XTestResult = ReportDocument.CreateElement("TestSummary")
+        XSummary = ReportDocument.CreateElement("TestSummary")
 
         ' The node list is live, but only TestSummary elements are added, so the set of Test
         ' elements does not change while iterating.
         For Each XTest In XTestlist
-            XNewTest = ReportDocument.CreateElement("TestSummaryLine")
-            XNewTest.AppendChild(CreateTextElement("Description", XTest.Attributes("Description").Value))
+            XSummaryLine = ReportDocument.CreateElement("TestSummaryLine")
+            XSummaryLine.AppendChild(CreateTextElement("Description", XTest.Attributes("Description").Value))
             ' A test passes only when it has no direct TestResult child. Progress notes and
             ' security settings do not affect the result.
-            XTestDescription = XTest("TestResult")
-            If XTestDescription Is Nothing Then
-                XNewTest.AppendChild(CreateTextElement("Result", "Passed"))
+            XResult = XTest("TestResult")
+            If XResult Is Nothing Then
+                XSummaryLine.AppendChild(CreateTextElement("Result", "Passed"))
             Else
-                XNewTest.AppendChild(CreateTextElement("Result", "Exceptions Occurred"))
+                XSummaryLine.AppendChild(CreateTextElement("Result", "Exceptions Occurred"))
             End If
-            XTestResult.AppendChild(XNewTest)
+            XSummary.AppendChild(XSummaryLine)
         Next
 
         ' The summary goes before the first Test. Each call inserts another summary.
-        ReportDocument.GetElementsByTagName("Tests").Item(0).InsertBefore(XTestResult, XTestlist(0))
+        ReportDocument.GetElementsByTagName("Tests").Item(0).InsertBefore(XSummary, XTestlist(0))
 
     End Sub
 
@@ -361,19 +361,19 @@ Friend Class CasReportWriter
     ''' by the caller.</returns>
     Public Function BuildExceptionNode(ByVal ExToProcess As Exception) As XmlNode
 
-        Dim node5 As XmlNode
-        Dim node6 As XmlNode
+        Dim exceptionNode As XmlNode
+        Dim stackTraceNode As XmlNode
 
-        node5 = ReportDocument.CreateElement("Exception")
-        node5.AppendChild(CreateTextElement("Type", ExToProcess.GetType().Name))
-        node5.AppendChild(CreateTextElement("Message", ExToProcess.Message))
+        exceptionNode = ReportDocument.CreateElement("Exception")
+        exceptionNode.AppendChild(CreateTextElement("Type", ExToProcess.GetType().Name))
+        exceptionNode.AppendChild(CreateTextElement("Message", ExToProcess.Message))
 
-        node6 = BuildStackTraceNode(ExToProcess)
-        If Not node6 Is Nothing Then
-            node5.AppendChild(node6)
+        stackTraceNode = BuildStackTraceNode(ExToProcess)
+        If Not stackTraceNode Is Nothing Then
+            exceptionNode.AppendChild(stackTraceNode)
         End If
 
-        Return node5
+        Return exceptionNode
 
     End Function
 
@@ -392,20 +392,20 @@ Friend Class CasReportWriter
             Return Nothing
         End If
 
-        Dim Tokens As String
-        Dim Token As String
+        Dim trimmed As String
+        Dim line As String
 
         ' entries are seperated with ("/n")
         StackTraceLines = ex.StackTrace.Split(New Char() {ControlChars.Lf})
-        For Each Token In StackTraceLines
+        For Each line In StackTraceLines
             'clean up trailing vbcr 
-            If Token.EndsWith(vbCr) Then
-                Token = Token.Substring(0, Token.Length - 1)
+            If line.EndsWith(vbCr) Then
+                line = line.Substring(0, line.Length - 1)
             End If
-            Tokens = Trim(Token)
+            trimmed = Trim(line)
             NamespaceName = ""
 
-            regmatch = scrapedtokens.Match(Tokens)
+            regmatch = scrapedtokens.Match(trimmed)
             If Not (regmatch Is Nothing) AndAlso regmatch.Success Then
                 NamespaceName = regmatch.Groups("Namespace").Value
                 If NamespaceName = "" Then
@@ -414,13 +414,13 @@ Friend Class CasReportWriter
                     ' framework frames and lines that do not start with "at".
                     appendNode = True
                     ' Only user frame lines have their paths shortened.
-                    Token = FixStackTraceLine(Token)
+                    line = FixStackTraceLine(line)
                 End If
             End If
 
             If appendNode Then
                 ' Format the node nicely
-                Stacknode.AppendChild(CreateTextElement("StackTraceLine", Token))
+                Stacknode.AppendChild(CreateTextElement("StackTraceLine", line))
             End If
         Next
 
@@ -438,9 +438,9 @@ Friend Class CasReportWriter
         Dim escapedpath As String
         Dim assemblyregex As Regex
 
-        ' _testAssemblyPath must be set before any stack trace is processed. The path is
+        ' _scriptAssemblyPath must be set before any stack trace is processed. The path is
         ' escaped because backslashes and dots are regex metacharacters.
-        escapedpath = IO.Path.GetDirectoryName(_testAssemblyPath)
+        escapedpath = IO.Path.GetDirectoryName(_scriptAssemblyPath)
         escapedpath = Regex.Escape(escapedpath)
 
         assemblyregex = New Regex("(in\s+)(" & escapedpath & "[^:\s]+)")
@@ -457,23 +457,23 @@ Friend Class CasReportWriter
 
         Dim XNewPermission As XmlNode
         Dim CurrentPermission As IPermission
-        Dim CurrentSecurityNode As XmlNode
-        Dim PermitOnlyNode As XmlNode
+        Dim TestNode As XmlNode
+        Dim SecuritySettingNode As XmlNode
 
-        CurrentSecurityNode = LastTestNode()
+        TestNode = LastTestNode()
 
         ' Describe which security settings we are running in
-        PermitOnlyNode = ReportDocument.CreateElement("SecuritySetting")
-        CurrentSecurityNode.AppendChild(PermitOnlyNode)
+        SecuritySettingNode = ReportDocument.CreateElement("SecuritySetting")
+        TestNode.AppendChild(SecuritySettingNode)
         ' Only named sets get a PermissionSet attribute.
         If TypeOf (permissionset) Is NamedPermissionSet Then
             Dim Namedset As NamedPermissionSet = CType(permissionset, NamedPermissionSet)
-            PermitOnlyNode.Attributes.Append( _
+            SecuritySettingNode.Attributes.Append( _
                 CreateAttribute("PermissionSet", Namedset.Name))
         End If
 
-        PermitOnlyNode.AppendChild(ReportDocument.CreateElement("AssertType"))
-        PermitOnlyNode.LastChild.Attributes.Append(CreateAttribute("Type", configuration))
+        SecuritySettingNode.AppendChild(ReportDocument.CreateElement("AssertType"))
+        SecuritySettingNode.LastChild.Attributes.Append(CreateAttribute("Type", configuration))
 
 
         Dim tp As System.Collections.IEnumerator = permissionset.GetEnumerator
@@ -483,11 +483,11 @@ Friend Class CasReportWriter
 
             ' toxml on IPermission is buggy in some configrations, so cast it first.
             If TypeOf (CurrentPermission) Is CodeAccessPermission Then
-                XNewPermission = AddXmlPermission(CType(CurrentPermission, CodeAccessPermission).ToXml, CurrentPermission)
-                PermitOnlyNode.AppendChild(XNewPermission)
+                XNewPermission = BuildPermissionNode(CType(CurrentPermission, CodeAccessPermission).ToXml, CurrentPermission)
+                SecuritySettingNode.AppendChild(XNewPermission)
             ElseIf TypeOf (CurrentPermission) Is PrincipalPermission Then
-                XNewPermission = AddXmlPermission(CType(CurrentPermission, PrincipalPermission).ToXml, CurrentPermission)
-                PermitOnlyNode.AppendChild(XNewPermission)
+                XNewPermission = BuildPermissionNode(CType(CurrentPermission, PrincipalPermission).ToXml, CurrentPermission)
+                SecuritySettingNode.AppendChild(XNewPermission)
             End If
         End While
 
@@ -500,7 +500,7 @@ Friend Class CasReportWriter
     ''' <param name="current"></param>
     ''' <returns></returns>
     ''' <remarks>Errors are shown in a message box.</remarks>
-    Private Function AddXmlPermission(ByVal elem As SecurityElement, ByVal current As Object) As XmlNode
+    Private Function BuildPermissionNode(ByVal elem As SecurityElement, ByVal current As Object) As XmlNode
         Dim XNewPermission As XmlNode = Nothing
 
         Dim xattr As Collections.IDictionaryEnumerator
@@ -530,15 +530,14 @@ Friend Class CasReportWriter
             MsgBox(ex.Message, , "Error retrieving permissions description")
         End Try
 
-        AddXmlPermission = XNewPermission
+        BuildPermissionNode = XNewPermission
     End Function
 
     Private Function CreateTextElement(ByVal NodeName As String, ByVal NodeValue As String) As XmlNode
 
 
         Dim NewlyNamedNode As XmlNode = ReportDocument.CreateElement(NodeName)
-        Dim NodeValue2 As XmlText = ReportDocument.CreateTextNode(NodeValue)
-        NewlyNamedNode.AppendChild(NodeValue2)
+        NewlyNamedNode.AppendChild(ReportDocument.CreateTextNode(NodeValue))
         CreateTextElement = NewlyNamedNode
 
     End Function
@@ -603,20 +602,20 @@ Friend Class CasReportWriter
                 Return
             End If
 
-            Dim SimplertMemoryStream As New IO.MemoryStream(buffer)
-            Dim SimplerDoc As New XmlDocument
+            Dim bufferStream As New IO.MemoryStream(buffer)
+            Dim appDomainReport As New XmlDocument
             ' No external resources are resolved while loading the passed-in document.
-            SimplerDoc.XmlResolver = Nothing
+            appDomainReport.XmlResolver = Nothing
 
 
-            SimplerDoc.Load(SimplertMemoryStream)
-            SimplertMemoryStream.Close()
+            appDomainReport.Load(bufferStream)
+            bufferStream.Close()
 
             ' The Odd looking firstchild is because the document has an invisible root
             '  
             Dim OriginalNode, NewNode As XmlNode
 
-            For Each OriginalNode In SimplerDoc.FirstChild
+            For Each OriginalNode In appDomainReport.FirstChild
                 ' Nodes from another document must be imported before they can be appended.
                 ' CurrentTestNode must already be set by AddTest.
                 NewNode = ReportDocument.ImportNode(OriginalNode, True)

@@ -131,7 +131,7 @@ Partial Module SecurityTestingModule
         End If
 
         ReportWriter = New CasReportWriter(m_CommandLineInfo)
-        ReportWriter._testAssemblyPath = CompilerTool.AssemblyPath
+        ReportWriter._scriptAssemblyPath = CompilerTool.AssemblyPath
 
         worker = New Threading.Thread(AddressOf RunAppDomainWorker)
         worker.IsBackground = True

@@ -35,7 +35,7 @@ Partial Friend Class CasTestUtility
     ''' <param name="permissions">A permission set, or Nothing when a single permission is given.</param>
     ''' <param name="testName">The key of the test in the script.</param>
     Friend Sub dx(ByVal permission As CodeAccessPermission, ByVal permissions As PermissionSet, ByVal testName As Object)
-        m_Configuration = testName.ToString
+        m_CurrentTest = testName.ToString
 
         If permission Is Nothing Then
             CustomPermissionSet = permissions

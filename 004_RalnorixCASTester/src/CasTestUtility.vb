@@ -10,8 +10,8 @@ Partial Friend Class CasTestUtility
     Private CustomPermissionSet As PermissionSet
 
     Private PermitOnly As Boolean
-    Private m_Tests As ArrayList = New ArrayList()
-    Private m_Configuration As String
+    Private m_PermitOnlyTests As ArrayList = New ArrayList()
+    Private m_CurrentTest As String
     Private Shared m_EverythingPermission As NamedPermissionSet
     Private _TimerCallback As TimerCallbackDelegate
     Private _AsyncTimerCallback As TimerCallbackDelegate
@@ -21,7 +21,7 @@ Partial Friend Class CasTestUtility
             If m_EverythingPermission Is Nothing Then
                 ' Called only for its side effect: GetPermissionSets stores the machine
                 ' level's Everything set in the shared field.
-                Dim permissionlist As ArrayList = GetPermissionSets("Machine")
+                GetPermissionSets("Machine")
             End If
             If m_EverythingPermission Is Nothing Then
                 ' Fails when the machine policy level has no set named Everything.
@@ -44,7 +44,7 @@ Partial Friend Class CasTestUtility
             Exit Sub
         End If
 
-        m_Tests.Add(TestName)
+        m_PermitOnlyTests.Add(TestName)
     End Sub
 
     Public Function GetLocalPermissionSets(ByVal Level As String) As System.Collections.Hashtable Implements ICASUtility.GetLocalPermissionSets
@@ -88,20 +88,20 @@ Partial Friend Class CasTestUtility
         Get
             ' True when the current configuration name was registered through SetPermitOnly.
             ' Repeated registrations do not matter.
-            Return m_Tests.Contains(m_Configuration)
+            Return m_PermitOnlyTests.Contains(m_CurrentTest)
         End Get
     End Property
 
     Public Function GetLevels() As String() Implements ICASUtility.GetLevels
-        Dim MachinePolicy As Policy.PolicyLevel
+        Dim policyLevel As Policy.PolicyLevel
         Dim tp As System.Collections.IEnumerator
         Dim list As New ArrayList
 
 
         tp = SecurityManager.PolicyHierarchy
         While tp.MoveNext
-            MachinePolicy = CType(tp.Current, Policy.PolicyLevel)
-            list.Add(MachinePolicy.Label)
+            policyLevel = CType(tp.Current, Policy.PolicyLevel)
+            list.Add(policyLevel.Label)
         End While
         ' Labels are returned in policy hierarchy order.
         Return CType(list.ToArray(GetType(String)), String())
@@ -112,15 +112,15 @@ Partial Friend Class CasTestUtility
     Friend Shared Function GetPermissionSets(ByVal Level As String) As ArrayList
         Dim list As New ArrayList
         Dim tp As System.Collections.IEnumerator
-        Dim MachinePolicy As Policy.PolicyLevel
+        Dim policyLevel As Policy.PolicyLevel
         Dim p As NamedPermissionSet
 
         tp = SecurityManager.PolicyHierarchy
         While tp.MoveNext
-            MachinePolicy = CType(tp.Current, Policy.PolicyLevel)
+            policyLevel = CType(tp.Current, Policy.PolicyLevel)
             ' Level names are compared case-insensitively.
-            If MachinePolicy.Label.ToLower() = Level.ToLower() Then
-                For Each p In MachinePolicy.NamedPermissionSets
+            If policyLevel.Label.ToLower() = Level.ToLower() Then
+                For Each p In policyLevel.NamedPermissionSets
                     If p.Name = "Everything" Then
                         ' Side effect on the shared field. A later set named Everything would
                         ' replace an earlier one.

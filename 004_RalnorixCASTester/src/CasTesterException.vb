@@ -100,20 +100,20 @@ Public NotInheritable Class CasTesterException
     ''' error".
     ''' </summary>
     Friend Shared Function CreateException(ByVal ExceptionType As CasTestExceptionTypes, ByVal InnerException As Exception, ByVal Parameters() As String) As CasTesterException
-        Dim message As String
-        Dim File As String
+        Dim key As String
+        Dim messageText As String
 
-        message = System.Enum.GetName(GetType(CasTestExceptionTypes), ExceptionType)
-        File = GetLocalizedString(message)
-        If (message = File) Then
-            File = "Undefined error"
+        key = System.Enum.GetName(GetType(CasTestExceptionTypes), ExceptionType)
+        messageText = GetLocalizedString(key)
+        If (key = messageText) Then
+            messageText = "Undefined error"
         End If
 
         ' Parameters fill the {0}, {1} placeholders. For example, "Cannot load {0}" with {"x.dll"}
         ' gives "Cannot load x.dll". If formatting throws, the unformatted text is kept.
         If Not (Parameters Is Nothing) Then
             Try
-                File = String.Format(Globalization.CultureInfo.CurrentCulture, File, Parameters)
+                messageText = String.Format(Globalization.CultureInfo.CurrentCulture, messageText, Parameters)
             Catch
             End Try
         End If
@@ -121,9 +121,9 @@ Public NotInheritable Class CasTesterException
         If InnerException Is Nothing Then
             ' The constructor runs GetLocalizedString again on this already-localized text. It is
             ' normally not a key, so it is kept unchanged.
-            CreateException = New CasTesterException(File)
+            CreateException = New CasTesterException(messageText)
         Else
-            CreateException = New CasTesterException(File, InnerException)
+            CreateException = New CasTesterException(messageText, InnerException)
         End If
 
         CreateException.m_ExceptionType = ExceptionType

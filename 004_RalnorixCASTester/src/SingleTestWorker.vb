@@ -29,16 +29,16 @@ Friend Class TestRequest
         CompletionSignal = New ManualResetEvent(False)
     End Sub
 
-    Friend Sub New(ByVal SingleTestType As Integer)
+    Friend Sub New(ByVal kind As Integer)
         CreateEvents()
-        RequestKind = SingleTestType
+        RequestKind = kind
     End Sub
 
-    Friend Sub New(ByVal PermName As SecurityTestingModule.TestAction, ByVal m As System.Reflection.MethodInfo, ByVal TestClass As Object)
+    Friend Sub New(ByVal action As SecurityTestingModule.TestAction, ByVal m As System.Reflection.MethodInfo, ByVal targetObject As Object)
         CreateEvents()
-        DelegateTarget = PermName
+        DelegateTarget = action
         Method = m
-        Target = TestClass
+        Target = targetObject
         RequestKind = 4
     End Sub
 
@@ -89,7 +89,7 @@ Partial Friend Class PermissionInvoker
     ''' <summary>
     ''' A single pending slot, guarded by _requestQueue.SyncRoot. Reading NextRequest empties it.
     ''' </summary>
-    Private Shared m_SingleTestParams As TestRequest
+    Private Shared m_PendingRequest As TestRequest
     Private Shared m_QueueEmpty As Boolean
 
     ' Queue used to call methods on other threads safely
@@ -106,13 +106,13 @@ Partial Friend Class PermissionInvoker
         Get
             ' This function must be thread safe
             SyncLock _requestQueue.SyncRoot
-                Dim JustLeave As TestRequest = m_SingleTestParams
-                If m_SingleTestParams Is Nothing Then
+                Dim request As TestRequest = m_PendingRequest
+                If m_PendingRequest Is Nothing Then
                     Return Nothing
                 End If
 
-                m_SingleTestParams = Nothing
-                Return JustLeave
+                m_PendingRequest = Nothing
+                Return request
             End SyncLock
         End Get
         Set(ByVal Value As TestRequest)
@@ -121,7 +121,7 @@ Partial Friend Class PermissionInvoker
 
             SyncLock _requestQueue.SyncRoot
                 ' While a request is pending, a new one is dropped, not queued.
-                If m_SingleTestParams Is Nothing Then m_SingleTestParams = Value
+                If m_PendingRequest Is Nothing Then m_PendingRequest = Value
             End SyncLock
         End Set
     End Property
@@ -131,7 +131,7 @@ Partial Friend Class PermissionInvoker
 
 #Region " Request execution "
 
-    Friend Sub ExecuteRequest(ByVal SingleTest As TestRequest)
+    Friend Sub ExecuteRequest(ByVal request As TestRequest)
 
         Try
             ' Deny and PermitOnly belong to this method's stack frame, so the invoked test runs
@@ -146,12 +146,12 @@ Partial Friend Class PermissionInvoker
             Throw
         End Try
         ' ** We do our work here:
-        If SingleTest.DelegateTarget Is Nothing Then
+        If request.DelegateTarget Is Nothing Then
             ' Target's method is invoked with no arguments. Its exceptions reach the caller
             ' wrapped in TargetInvocationException.
-            SingleTest.Method.Invoke(SingleTest.Target, ArrayList.Repeat(Type.Missing, SingleTest.Method.GetParameters.Length).ToArray)
+            request.Method.Invoke(request.Target, ArrayList.Repeat(Type.Missing, request.Method.GetParameters.Length).ToArray)
         Else
-            SingleTest.DelegateTarget.DynamicInvoke(Nothing)
+            request.DelegateTarget.DynamicInvoke(Nothing)
         End If
 
     End Sub

@@ -16,7 +16,7 @@ Friend Class TestScriptCompiler
 
 #Region " Private vars and properties"
 
-    Private m_TestScriptFileName As String
+    Private m_AssemblyPath As String
     Private m_TestScriptCode() As String
     Private m_CompilerResults As CompilerResults
 
@@ -26,7 +26,7 @@ Friend Class TestScriptCompiler
 
 #Region " Constructor - obtain resources "
 
-    Friend Sub New(ByVal Filename As String, ByVal ScriptTech As TestScriptLanguage)
+    Friend Sub New(ByVal Source As String, ByVal ScriptTech As TestScriptLanguage)
 
         Dim i As Integer
         Dim tmpFileStream As IO.FileStream
@@ -38,7 +38,7 @@ Friend Class TestScriptCompiler
         ' The source text is split on LF only, so lines from CRLF text keep a trailing CR.
         ' GetSourceLine strips it, and BuildCompilerOptions scans these lines, so this split
         ' must happen before compiling.
-        m_TestScriptCode = Filename.Split(ControlChars.Lf)
+        m_TestScriptCode = Source.Split(ControlChars.Lf)
 
         ' Any failure creating the provider or its compiler is reported as NoCompiler.
         Try
@@ -60,9 +60,9 @@ Friend Class TestScriptCompiler
         ' when File.Create throws, so at most 101 names (0 to 100) are tried. File.Create
         ' overwrites an existing file it can open.
         Do
-            m_TestScriptFileName = IO.Path.GetTempPath() & "castst" & i.ToString & ".dll"
+            m_AssemblyPath = IO.Path.GetTempPath() & "castst" & i.ToString & ".dll"
             Try
-                tmpFileStream = IO.File.Create(m_TestScriptFileName)
+                tmpFileStream = IO.File.Create(m_AssemblyPath)
             Catch
                 'Trouble finding a temp file
                 i += 1
@@ -80,11 +80,10 @@ Friend Class TestScriptCompiler
 
             Parameters = New CompilerParameters
             Parameters.GenerateExecutable = False
-            Parameters.OutputAssembly = m_TestScriptFileName
+            Parameters.OutputAssembly = m_AssemblyPath
 
-            Dim OwnerAssemblyPath As String = Assembly.GetExecutingAssembly.Location
             Parameters.CompilerOptions = BuildCompilerOptions(ScriptTech)
-            m_CompilerResults = Codecompiler.CompileAssemblyFromSource(Parameters, Filename)
+            m_CompilerResults = Codecompiler.CompileAssemblyFromSource(Parameters, Source)
 
         Catch ex As Exception
             ' Only an exception thrown by the compiler lands here. Ordinary compile errors are
@@ -198,7 +197,7 @@ Friend Class TestScriptCompiler
 
     Friend ReadOnly Property AssemblyPath() As String
         Get
-            Return m_TestScriptFileName
+            Return m_AssemblyPath
         End Get
     End Property
 
@@ -207,10 +206,10 @@ Friend Class TestScriptCompiler
 #Region " Interacts with assembly "
 
     ''' <summary>
-    ''' Creates the script's "TestScript" class and passes tkTestBuild to its constructor. Any
+    ''' Creates the script's "TestScript" class and passes utility to its constructor. Any
     ''' failure is wrapped as NoTestScriptObject.
     ''' </summary>
-    Friend Function CreateTestScript(ByVal tkTestBuild As CasTestUtility) As Object
+    Friend Function CreateTestScript(ByVal utility As CasTestUtility) As Object
 
         If Not (m_CompilerResults Is Nothing) Then
             If m_CompilerResults.CompiledAssembly Is Nothing Then
@@ -221,12 +220,12 @@ Friend Class TestScriptCompiler
         'Make our temporary test object and give it the article to test.
 
         Try
-            Dim ss As Assembly = m_CompilerResults.CompiledAssembly
+            Dim scriptAssembly As Assembly = m_CompilerResults.CompiledAssembly
             ' The name lookup ignores case, but the class must have no namespace.
             ' Assembly.CreateInstance returns Nothing rather than throwing when the type is
             ' not found.
-            Return ss.CreateInstance("TestScript", _
-                 True, BindingFlags.Default, Nothing, New Object() {tkTestBuild}, Nothing, Nothing)
+            Return scriptAssembly.CreateInstance("TestScript", _
+                 True, BindingFlags.Default, Nothing, New Object() {utility}, Nothing, Nothing)
 
         Catch ex As Exception
             Throw CasTesterException.CreateException(CasTesterException.CasTestExceptionTypes.NoTestScriptObject, ex, Nothing)
@@ -237,20 +236,20 @@ Friend Class TestScriptCompiler
 
     ''' <summary>
     ''' Same as CreateTestScript, but for a test script DLL that is already built and is loaded
-    ''' from AppName.
+    ''' from scriptAssemblyPath.
     ''' </summary>
-    Friend Shared Function LoadTestScript(ByVal AppName As String, ByVal tkTestBuild As CasTestUtility) As Object
+    Friend Shared Function LoadTestScript(ByVal scriptAssemblyPath As String, ByVal utility As CasTestUtility) As Object
 
-        Dim ss As Assembly
+        Dim scriptAssembly As Assembly
 
         'Make our temporary test object and give it the article to test.
 
         Try
 
-            ss = System.Reflection.Assembly.LoadFrom(AppName)
+            scriptAssembly = System.Reflection.Assembly.LoadFrom(scriptAssemblyPath)
 
-            Return ss.CreateInstance("TestScript", _
-                     True, BindingFlags.Default, Nothing, New Object() {tkTestBuild}, Nothing, Nothing)
+            Return scriptAssembly.CreateInstance("TestScript", _
+                     True, BindingFlags.Default, Nothing, New Object() {utility}, Nothing, Nothing)
 
         Catch ex As Exception
             Throw CasTesterException.CreateException(CasTesterException.CasTestExceptionTypes.NoTestScriptObject, ex, Nothing)
@@ -354,7 +353,7 @@ Friend Class TestScriptCompiler
 
 
         Dim mtTestScriptMethod As MethodInfo
-        Dim btTmp As Attribute
+        Dim attr As Attribute
         Dim ObjectAttributes() As Object
         Dim ParamInfo() As ParameterInfo
 
@@ -388,9 +387,9 @@ Friend Class TestScriptCompiler
         ObjectAttributes = mtTestScriptMethod.GetCustomAttributes(False)
 
         ' Only attributes declared directly on Test are checked; inherited ones are ignored.
-        For Each btTmp In ObjectAttributes
+        For Each attr In ObjectAttributes
             'DeferSecurityAttribute class defined in test script
-            If btTmp.GetType.Name = "DeferSecurityAttribute" Then
+            If attr.GetType.Name = "DeferSecurityAttribute" Then
                 ' The attribute is matched by its simple type name only, so a script can
                 ' declare its own DeferSecurityAttribute in any namespace.
                 blnDeferSecurity = True
@@ -411,18 +410,18 @@ Friend Class TestScriptCompiler
         Dim htDenyPermissions As Collections.Hashtable
         Dim htApplyPermissionSets As Collections.Hashtable
 
-        Dim TestDescriptionCount As Integer
+        Dim TestCount As Integer
 
         htDenyPermissions = GetDenyPermissions(tksTestScript)
 
         If Not htDenyPermissions Is Nothing Then
-            TestDescriptionCount = htDenyPermissions.Count
+            TestCount = htDenyPermissions.Count
         End If
 
         htApplyPermissionSets = GetApplyPermissionSets(tksTestScript)
 
         If Not htApplyPermissionSets Is Nothing Then
-            TestDescriptionCount += htApplyPermissionSets.Count
+            TestCount += htApplyPermissionSets.Count
         End If
 
         Dim htTestDescriptions As Collections.Hashtable
@@ -438,7 +437,7 @@ Friend Class TestScriptCompiler
 
         ' At least one entry is required across both tables. For example, 2 denied permissions
         ' plus 1 permission set gives 3.
-        If TestDescriptionCount = 0 Then
+        If TestCount = 0 Then
             Throw CasTesterException.CreateException(CasTesterException.CasTestExceptionTypes.NoCASSettings)
         End If
 
@@ -451,11 +450,11 @@ Friend Class TestScriptCompiler
 
 
     ''' <summary>
-    ''' Lookup order: the script's TestDescriptions entry for enSetting, then the embedded
-    ''' ClassTemplateDescription resource keyed by enSetting.ToString, then a named permission
-    ''' set's "Name:Description", and finally enSetting.ToString itself.
+    ''' Lookup order: the script's TestDescriptions entry for testKey, then the embedded
+    ''' ClassTemplateDescription resource keyed by testKey.ToString, then a named permission
+    ''' set's "Name:Description", and finally testKey.ToString itself.
     ''' </summary>
-    Friend Shared Function GetTestDescription(ByVal tksTestScript As Object, ByVal enSetting As Object) As String
+    Friend Shared Function GetTestDescription(ByVal tksTestScript As Object, ByVal testKey As Object) As String
 
         Dim htTestDescriptions As Collections.Hashtable
 
@@ -468,8 +467,8 @@ Friend Class TestScriptCompiler
         End Try
 
         If Not htTestDescriptions Is Nothing Then
-            If htTestDescriptions.ContainsKey(enSetting) Then
-                GetTestDescription = htTestDescriptions.Item(enSetting).ToString
+            If htTestDescriptions.ContainsKey(testKey) Then
+                GetTestDescription = htTestDescriptions.Item(testKey).ToString
                 Exit Function
             End If
         End If
@@ -484,14 +483,14 @@ Friend Class TestScriptCompiler
 
         ' ResourceManager.GetString returns Nothing for a key it does not hold, which moves on
         ' to the next step.
-        GetTestDescription = CType(m_ResourceManager.GetString(enSetting.ToString), String)
+        GetTestDescription = m_ResourceManager.GetString(testKey.ToString)
 
         If (GetTestDescription Is Nothing) Then
             'Get the permission description.
 
             htTestDescriptions = If(GetApplyPermissionSets(tksTestScript), New Collections.Hashtable)
 
-            Dim psPset As PermissionSet = CType(htTestDescriptions.Item(enSetting), PermissionSet)
+            Dim psPset As PermissionSet = CType(htTestDescriptions.Item(testKey), PermissionSet)
             Dim npsPermissionSet As NamedPermissionSet
             If TypeOf psPset Is NamedPermissionSet Then
                 npsPermissionSet = CType(psPset, NamedPermissionSet)
@@ -506,7 +505,7 @@ Friend Class TestScriptCompiler
                 End If
             End If
 
-            Return enSetting.ToString
+            Return testKey.ToString
 
         End If
 

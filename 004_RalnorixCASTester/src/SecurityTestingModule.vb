@@ -12,9 +12,9 @@ Partial Module SecurityTestingModule
 
     <DoNotObfuscate()> Public m_CommandLineInfo As CommandLineInfo
     <DoNotObfuscate()> Private CurrentLoadedAssembly As Assembly
-    Private consoleThread As ManualResetEvent
+    Private threadStarted As ManualResetEvent
     Private consoleException As Exception
-    Private inConsoleThreadState As AssemblyKind
+    Private testedAssemblyKind As AssemblyKind
     Friend ExecThreadId As Integer
     Friend ForegroundThreadId As Integer
     Friend ConsoleThreadId As Integer
@@ -35,7 +35,7 @@ Partial Module SecurityTestingModule
 
     Private Declare Auto Function RegisterWindowMessage Lib "user32" (ByVal lpString As String) As Integer
 
-    Private idleRunners As ManualResetEvent = New ManualResetEvent(True)
+    Private applicationIdle As ManualResetEvent = New ManualResetEvent(True)
     Private waitingIdle As ManualResetEvent = New ManualResetEvent(False)
     Private calledIdle As ManualResetEvent = New ManualResetEvent(False)
     Friend Policy As New CasTestUtility
@@ -55,10 +55,10 @@ Partial Module SecurityTestingModule
 
             Try
                 If Not StopRequested Then newAppDomain.DoCallBack(AddressOf Main)
-            Catch cbkTo As Exception
+            Catch ex As Exception
                 ' An exception from the callback is stored, and calledIdle is still set, so
                 ' the requester is never left waiting.
-                callbackException = cbkTo
+                callbackException = ex
             End Try
             calledIdle.Set()
         Loop
@@ -115,13 +115,13 @@ Partial Module SecurityTestingModule
             ForegroundThreadId = CInt(AppDomain.CurrentDomain.GetData("ForegroundThreadId"))
             ConsoleThreadId = CInt(AppDomain.CurrentDomain.GetData("ConsoleThreadId"))
 
-            Dim strAssemblyPath As String
+            Dim scriptAssemblyPath As String
 
-            strAssemblyPath = AppDomain.CurrentDomain.GetData("ScriptAssembly").ToString
+            scriptAssemblyPath = AppDomain.CurrentDomain.GetData("ScriptAssembly").ToString
 
-            MainReport._testAssemblyPath = strAssemblyPath
+            MainReport._scriptAssemblyPath = scriptAssemblyPath
 
-            TestScript = TestScriptCompiler.LoadTestScript(strAssemblyPath, Policy)
+            TestScript = TestScriptCompiler.LoadTestScript(scriptAssemblyPath, Policy)
 
             Dim denyPerm As Object
             Dim setPerm As Object
@@ -181,7 +181,7 @@ Partial Module SecurityTestingModule
                 LoadedAssembly = Assembly.LoadFrom(strFullTarget)
             End If
 
-            inConsoleThreadState = GetAssemblyKind(LoadedAssembly)
+            testedAssemblyKind = GetAssemblyKind(LoadedAssembly)
             TestMethod = TestScriptCompiler.FindTestMethod(TestScript, KeepPermissions)
 
             ' The extension was lowercased above, so ".EXE" also takes the entry-point path.
@@ -200,7 +200,7 @@ Partial Module SecurityTestingModule
             Else
 
                 ' Forms and controls run in a form thread, everything else directly.
-                Select Case inConsoleThreadState
+                Select Case testedAssemblyKind
                     Case AssemblyKind.UserControl, AssemblyKind.Form
                         ' A form or control library needs a named method or a script test
                         ' method. Otherwise there is nothing to call.
@@ -234,7 +234,6 @@ Partial Module SecurityTestingModule
                 Dim eventsInstance As Object = GetType(SystemEvents).InvokeMember("systemEvents", BindingFlags.GetField Or BindingFlags.NonPublic Or BindingFlags.Static, Nothing, Nothing, Nothing)
                 eventsInstance.GetType().InvokeMember("Dispose", BindingFlags.InvokeMethod Or BindingFlags.NonPublic Or BindingFlags.Instance, Nothing, eventsInstance, Nothing)
             Catch LowLevelException As Exception
-                LowLevelException = LowLevelException
             End Try
 
             ' Collect and wait for finalizers so finalizers of objects left by the tested code
@@ -299,7 +298,7 @@ Partial Module SecurityTestingModule
                 ' 100 ms until the timer is disposed below.
                 timer = New System.Threading.Timer(New TimerCallback(AddressOf OnTimerTick), Nothing, 0, 100)
 
-                If inConsoleThreadState = AssemblyKind.UserControl Or inConsoleThreadState = AssemblyKind.Form Then
+                If testedAssemblyKind = AssemblyKind.UserControl Or testedAssemblyKind = AssemblyKind.Form Then
                     ' Run on the form thread.
                     AssertedUtilities.af(New TestRequest(TestMethod, TestScript, New Object() {LoadedAssembly, Policy}))
                 Else
@@ -326,37 +325,37 @@ Partial Module SecurityTestingModule
             If param IsNot Nothing Then
 
                 Dim indexOfPeriod As Integer
-                Dim nsOnly As String
-                Dim classOnly As String
+                Dim typeName As String
+                Dim methodName As String
 
                 ' param is "Namespace.Class.Method", split at the last period. For example,
                 ' "App.Forms.MainForm.Run" gives type "App.Forms.MainForm" and method "Run".
                 ' With no period, the whole string is the type and no method is called.
                 indexOfPeriod = param.LastIndexOf("."c)
                 If (indexOfPeriod < 0) Then
-                    nsOnly = param
-                    classOnly = Nothing
+                    typeName = param
+                    methodName = Nothing
                 Else
-                    nsOnly = param.Substring(0, indexOfPeriod)
-                    classOnly = param.Substring(indexOfPeriod + 1)
+                    typeName = param.Substring(0, indexOfPeriod)
+                    methodName = param.Substring(indexOfPeriod + 1)
                 End If
 
                 Try
-                    controlClass = LoadedAssembly.GetType(nsOnly, True, True)
+                    controlClass = LoadedAssembly.GetType(typeName, True, True)
                 Catch ex As Exception
                     ' If the part before the last period is not a type, the whole param is
                     ' tried as a type and only its instance is created. For example,
                     ' "App.Forms.MainForm" first tries "App.Forms". Both lookups ignore case
                     ' and throw if the type is not found.
                     controlClass = LoadedAssembly.GetType(param, True, True)
-                    nsOnly = param
-                    classOnly = Nothing
+                    typeName = param
+                    methodName = Nothing
                 End Try
 
                 If controlClass.IsSubclassOf(GetType(Control)) Then
-                    RunTestMethodOnType(LoadedAssembly, classOnly, controlClass)
+                    RunTestMethodOnType(LoadedAssembly, methodName, controlClass)
                 Else
-                    RunTestMethodOnType(LoadedAssembly, classOnly, controlClass)
+                    RunTestMethodOnType(LoadedAssembly, methodName, controlClass)
                 End If
 
             End If
@@ -365,16 +364,16 @@ Partial Module SecurityTestingModule
     End Sub
 
     Public Sub RunTestMethodOnType(ByVal LoadedAssembly As Assembly, ByVal methodName As String, ByVal controlType As Type)
-        Dim controlClass As Object
+        Dim controlInstance As Object
         Dim ctrlMethod As TestAction
-        Dim shouldNeverThrowException As Boolean
+        Dim invokeByReflection As Boolean
         Dim useFormThread As Boolean
 
-        If inConsoleThreadState = AssemblyKind.Form OrElse inConsoleThreadState = AssemblyKind.UserControl Then
+        If testedAssemblyKind = AssemblyKind.Form OrElse testedAssemblyKind = AssemblyKind.UserControl Then
             useFormThread = True
         End If
 
-        Dim newMethodInfo As TestRequest
+        Dim createRequest As TestRequest
         Dim controlMethod As MethodInfo
 
         ' Nothing compares equal to "" here, so a missing method name also takes the
@@ -393,11 +392,11 @@ Partial Module SecurityTestingModule
             ' A function cannot be bound to the parameterless TestAction Sub, so non-void
             ' methods are called through MethodInfo.Invoke instead of a delegate.
             If controlMethod.ReturnType.Name <> "Void" OrElse controlMethod.GetParameters.Length > 0 Then
-                shouldNeverThrowException = True
+                invokeByReflection = True
             End If
 
             If controlMethod.IsStatic Then
-                If shouldNeverThrowException = False Then
+                If invokeByReflection = False Then
                     ctrlMethod = CType(System.Delegate.CreateDelegate(GetType(TestAction), controlMethod), TestAction)
                 End If
 
@@ -410,15 +409,15 @@ Partial Module SecurityTestingModule
                 Try
                     ' Static routine, so just invoke here
                     If useFormThread Then
-                        AssertedUtilities.af(New TestRequest(ctrlMethod, controlMethod, controlClass))
-                    ElseIf shouldNeverThrowException Then
+                        AssertedUtilities.af(New TestRequest(ctrlMethod, controlMethod, controlInstance))
+                    ElseIf invokeByReflection Then
                         controlMethod.Invoke(Nothing, Nothing)
                     Else
                         ctrlMethod.DynamicInvoke(Nothing)
                     End If
                 Catch ex As MemberAccessException
                     ' A method that security does not permit accessing
-                    If shouldNeverThrowException And Not (SystemHelpers.HasUserStackFrame(ex)) Then
+                    If invokeByReflection And Not (SystemHelpers.HasUserStackFrame(ex)) Then
                         MainReport.AddTestResult("NoMethodAccess", ex, "NoMethodAccessComment")
                     End If
 
@@ -439,7 +438,7 @@ Partial Module SecurityTestingModule
 
                     ' Use the active form if it is of the tested type
                     If Not (Form.ActiveForm Is Nothing) AndAlso Form.ActiveForm.GetType.Equals(controlType) Then
-                        controlClass = Form.ActiveForm
+                        controlInstance = Form.ActiveForm
                     Else
                         If (Policy.UsePermitOnly) Then
                             Policy.ApplyPermission.PermitOnly()
@@ -448,11 +447,11 @@ Partial Module SecurityTestingModule
                         End If
 
                         Try
-                            newMethodInfo = New TestRequest(LoadedAssembly, controlType.FullName, 5)
-                            AssertedUtilities.af(newMethodInfo)
-                            controlClass = newMethodInfo.State
+                            createRequest = New TestRequest(LoadedAssembly, controlType.FullName, 5)
+                            AssertedUtilities.af(createRequest)
+                            controlInstance = createRequest.State
 
-                            AssertedUtilities.af(New TestRequest(controlClass, "Show", BindingFlags.InvokeMethod Or BindingFlags.Public Or BindingFlags.Instance, Nothing))
+                            AssertedUtilities.af(New TestRequest(controlInstance, "Show", BindingFlags.InvokeMethod Or BindingFlags.Public Or BindingFlags.Instance, Nothing))
                         Catch ex As Exception
                             Throw ex
                         Finally
@@ -475,15 +474,15 @@ Partial Module SecurityTestingModule
                         ' Outside that, a control is just constructed and not added to a form.
                         If controlType.IsSubclassOf(GetType(Control)) AndAlso TestForm IsNot Nothing Then
 
-                            newMethodInfo = New TestRequest(LoadedAssembly, controlType.FullName, 5)
-                            AssertedUtilities.af(newMethodInfo)
+                            createRequest = New TestRequest(LoadedAssembly, controlType.FullName, 5)
+                            AssertedUtilities.af(createRequest)
 
-                            controlClass = newMethodInfo.State
+                            controlInstance = createRequest.State
 
-                            AssertedUtilities.af(New TestRequest(TestForm.Controls, "Add", BindingFlags.InvokeMethod Or BindingFlags.Public Or BindingFlags.Instance, New Object() {controlClass}))
-                            AssertedUtilities.af(New TestRequest(controlClass, "Show", BindingFlags.InvokeMethod Or BindingFlags.Public Or BindingFlags.Instance, Nothing))
+                            AssertedUtilities.af(New TestRequest(TestForm.Controls, "Add", BindingFlags.InvokeMethod Or BindingFlags.Public Or BindingFlags.Instance, New Object() {controlInstance}))
+                            AssertedUtilities.af(New TestRequest(controlInstance, "Show", BindingFlags.InvokeMethod Or BindingFlags.Public Or BindingFlags.Instance, Nothing))
                         Else
-                            controlClass = CreateInstance(LoadedAssembly, controlType)
+                            controlInstance = CreateInstance(LoadedAssembly, controlType)
                         End If
                     Catch ex As Exception
                         Throw ex
@@ -495,10 +494,10 @@ Partial Module SecurityTestingModule
 
             End If
 
-            If shouldNeverThrowException = False Then
+            If invokeByReflection = False Then
                 ' The instance delegate is bound by method name to the object created or
                 ' reused above.
-                ctrlMethod = CType(System.Delegate.CreateDelegate(GetType(TestAction), controlClass, controlMethod.Name), TestAction)
+                ctrlMethod = CType(System.Delegate.CreateDelegate(GetType(TestAction), controlInstance, controlMethod.Name), TestAction)
             End If
 
             If (Policy.UsePermitOnly) Then
@@ -509,15 +508,15 @@ Partial Module SecurityTestingModule
 
             Try
                 If useFormThread Then
-                    AssertedUtilities.af(New TestRequest(ctrlMethod, controlMethod, controlClass))
-                ElseIf shouldNeverThrowException = True Then
-                    controlMethod.Invoke(controlClass, Nothing)
+                    AssertedUtilities.af(New TestRequest(ctrlMethod, controlMethod, controlInstance))
+                ElseIf invokeByReflection = True Then
+                    controlMethod.Invoke(controlInstance, Nothing)
                 Else
                     ctrlMethod.DynamicInvoke(Nothing)
                 End If
             Catch ex As MemberAccessException
                 ' A method that security does not permit accessing
-                If shouldNeverThrowException And Not (SystemHelpers.HasUserStackFrame(ex)) Then
+                If invokeByReflection And Not (SystemHelpers.HasUserStackFrame(ex)) Then
                     MainReport.AddTestResult("NoMethodAccess", ex, "NoMethodAccessComment")
                 End If
 
@@ -537,8 +536,8 @@ Partial Module SecurityTestingModule
                 ' With no method named, the test is only the construction of the type under
                 ' the restrictions.
                 If controlType.IsSubclassOf(GetType(Control)) Then
-                    newMethodInfo = New TestRequest(LoadedAssembly, controlType.FullName, 5)
-                    AssertedUtilities.af(newMethodInfo)
+                    createRequest = New TestRequest(LoadedAssembly, controlType.FullName, 5)
+                    AssertedUtilities.af(createRequest)
                 Else
                     CreateInstance(LoadedAssembly, controlType)
                 End If
@@ -576,10 +575,10 @@ Partial Module SecurityTestingModule
 
         ' Only form programs get the message filter and the ThreadException and Idle hooks. A
         ' console entry point has no message loop to go idle.
-        If inConsoleThreadState = AssemblyKind.Form Then
-            ' idleRunners starts out signalled. It is reset here so RunEntryPointTest waits
+        If testedAssemblyKind = AssemblyKind.Form Then
+            ' applicationIdle starts out signalled. It is reset here so RunEntryPointTest waits
             ' for this program's first Idle event rather than returning at once.
-            idleRunners.Reset()
+            applicationIdle.Reset()
             filter = New PermissionInvoker
             AddHandler Application.ThreadException, AddressOf OnThreadException
             Application.AddMessageFilter(filter)
@@ -588,7 +587,7 @@ Partial Module SecurityTestingModule
 
         ' This must be signalled before ExecuteAssembly, which blocks until the tested Main
         ' returns. RunEntryPointTest is blocked on this event.
-        consoleThread.Set()
+        threadStarted.Set()
 
         Try
 
@@ -609,7 +608,7 @@ Partial Module SecurityTestingModule
             ExecThreadId = 0
             CodeAccessPermission.RevertAll()
 
-            If inConsoleThreadState = AssemblyKind.Form Then
+            If testedAssemblyKind = AssemblyKind.Form Then
                 Application.RemoveMessageFilter(filter)
                 RemoveHandler Application.ThreadException, AddressOf OnThreadException
                 RemoveHandler Application.Idle, AddressOf OnApplicationIdle
@@ -628,10 +627,10 @@ Partial Module SecurityTestingModule
             AddHandler Application.ThreadException, AddressOf OnThreadException
             AddHandler Application.Idle, AddressOf OnApplicationIdle
 
-            idleRunners.Reset()
-            ' Signalled after the handlers are attached and idleRunners is reset, but before
+            applicationIdle.Reset()
+            ' Signalled after the handlers are attached and applicationIdle is reset, but before
             ' Application.Run, which blocks until the form's message loop ends.
-            consoleThread.Set()
+            threadStarted.Set()
 
             TestForm = New DummyForm
 
@@ -680,7 +679,7 @@ Partial Module SecurityTestingModule
         ' even, so 5000 gives 50 and 5050 also gives 50.
         maxidleLoop = CInt(m_CommandLineInfo.TimeoutExec / 100)
 
-        consoleThread = New ManualResetEvent(False)
+        threadStarted = New ManualResetEvent(False)
 
         staThread = New Thread(AddressOf RunFormThread)
         ' Windows Forms needs a single-threaded apartment, and the state must be set before
@@ -688,11 +687,11 @@ Partial Module SecurityTestingModule
         staThread.ApartmentState = ApartmentState.STA
         staThread.Start()
         ' This blocks until RunFormThread has attached its handlers.
-        consoleThread.WaitOne()
+        threadStarted.WaitOne()
 
         ' The result is not checked. The polling loop below also bounds the time spent waiting
         ' for a usable form.
-        idleRunners.WaitOne(m_CommandLineInfo.TimeoutExec, False)
+        applicationIdle.WaitOne(m_CommandLineInfo.TimeoutExec, False)
 
         ' Polling stops once an active form has a handle, or after maxidleLoop × 100 ms.
         Do While (Form.ActiveForm Is Nothing OrElse Not Form.ActiveForm.IsHandleCreated) AndAlso maxidleLoop > 0
@@ -752,23 +751,22 @@ Partial Module SecurityTestingModule
 
         CurrentLoadedAssembly = LoadedAssembly
 
-        consoleThread = New ManualResetEvent(False)
+        threadStarted = New ManualResetEvent(False)
 
         Dim staThread As New Thread(AddressOf RunExecutableThread)
         staThread.ApartmentState = ApartmentState.STA
         staThread.Start()
-        consoleThread.WaitOne()
+        threadStarted.WaitOne()
 
         Dim maxidleLoop As Integer
         maxidleLoop = CInt(m_CommandLineInfo.TimeoutExec / 100)
-        If inConsoleThreadState = AssemblyKind.Form Then
+        If testedAssemblyKind = AssemblyKind.Form Then
 
-            idleRunners.WaitOne(m_CommandLineInfo.TimeoutExec, False)
+            applicationIdle.WaitOne(m_CommandLineInfo.TimeoutExec, False)
             Do While (Form.ActiveForm Is Nothing OrElse Not Form.ActiveForm.IsHandleCreated) AndAlso maxidleLoop > 0
                 maxidleLoop -= 1
                 Thread.Sleep(100)
             Loop
-            maxidleLoop = maxidleLoop
 
         Else
             ' Sleep until the executable goes idle or ends.
@@ -789,7 +787,7 @@ Partial Module SecurityTestingModule
         If consoleException Is Nothing Then
 
             Try
-                If inConsoleThreadState = AssemblyKind.Form Then
+                If testedAssemblyKind = AssemblyKind.Form Then
                     RunTest(LoadedAssembly, param)
 
                 Else
@@ -808,7 +806,7 @@ Partial Module SecurityTestingModule
 
             ' Only form programs run a message loop for this request. Console programs are
             ' left to finish within the join timeout below.
-            If inConsoleThreadState = AssemblyKind.Form Then
+            If testedAssemblyKind = AssemblyKind.Form Then
                 Try
                     If Not staThread.Join(100) Then
                         AssertedUtilities.af(New TestRequest(LoadedAssembly, Nothing, 3))
@@ -877,7 +875,7 @@ Partial Module SecurityTestingModule
     End Function
 
     Public Sub OnApplicationIdle(ByVal sender As Object, ByVal e As EventArgs)
-        idleRunners.Set()
+        applicationIdle.Set()
     End Sub
 
     Public Sub OnThreadException(ByVal sender As Object, ByVal e As ThreadExceptionEventArgs)

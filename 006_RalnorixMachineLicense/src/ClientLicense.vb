@@ -15,10 +15,10 @@ Imports System.Resources
 
     'API used to test internet connectivity
     Friend Declare Function InternetGetConnectedStateEx Lib "wininet.dll" Alias "InternetGetConnectedStateEx" ( _
-        ByRef p0 As Integer, _
-        ByVal p1 As Text.StringBuilder, _
-        ByVal p2 As Integer, _
-        ByVal p3 As Integer _
+        ByRef lpdwFlags As Integer, _
+        ByVal lpszConnectionName As Text.StringBuilder, _
+        ByVal dwNameLen As Integer, _
+        ByVal dwReserved As Integer _
         ) As Boolean
 
     Sub New(ByVal Container As System.ComponentModel.IContainer)
@@ -109,7 +109,7 @@ Imports System.Resources
             End If
             'Ensure that entries end with atctivator.asmx
             If Not Value Is Nothing Then
-                For index As Integer = 0 To CInt(Value.Length) - 1
+                For index As Integer = 0 To Value.Length - 1
                     Dim tempentry As String = Value(index)
 
                     If tempentry.ToLower.EndsWith("activator.asmx") = False Then
@@ -623,13 +623,11 @@ Imports System.Resources
 
     ' Generic method to obtain a string description of a result code.
     Public Function GetResultDescription(ByVal ValidationResult As ValidationStatus) As String
-        Dim errorname As String = System.Enum.GetName(GetType(ValidationStatus), ValidationResult)
-        Return MachineLicenseException.GetLocalizedString(errorname)
+        Return MachineLicenseException.GetLocalizedString(System.Enum.GetName(GetType(ValidationStatus), ValidationResult))
     End Function
 
     Public Function GetResultDescription(ByVal InstallationResult As InstallErrorResults) As String
-        Dim errorname As String = System.Enum.GetName(GetType(InstallErrorResults), InstallationResult)
-        Return MachineLicenseException.GetLocalizedString(errorname)
+        Return MachineLicenseException.GetLocalizedString(System.Enum.GetName(GetType(InstallErrorResults), InstallationResult))
     End Function
 
     Private Sub LoadLicenseResources(ByVal myAssembly As Assembly, ByVal ResourceName As String)

@@ -7,16 +7,16 @@ Friend Class SignatureVerifier
 
     'RSA Signature Methods
     Private Shared Function CspParams() As CspParameters
-        Dim z As New CspParameters
-        z.Flags = CspProviderFlags.UseMachineKeyStore
-        Return z
+        Dim parameters As New CspParameters
+        parameters.Flags = CspProviderFlags.UseMachineKeyStore
+        Return parameters
     End Function
 
     Public Shared Function EncryptWithPublicKey(ByVal rsaKey As String, ByVal licenseXml As XmlDocument, ByRef symmetrickey() As Byte,
                        ByRef clearBytes() As Byte) As Byte()
         Dim rsaCSP As RSACryptoServiceProvider
-        Dim PlainText() As Byte
-        PlainText = CryptoUtilities.cl(licenseXml, clearBytes)
+        Dim cipherText() As Byte
+        cipherText = CryptoUtilities.cl(licenseXml, clearBytes)
         Try
             rsaCSP = New RSACryptoServiceProvider(CspParams)
             rsaCSP.FromXmlString(rsaKey)
@@ -27,7 +27,7 @@ Friend Class SignatureVerifier
             symmetrickey = clearBytes
         End Try
 
-        Return PlainText
+        Return cipherText
     End Function
 
 	Friend Shared Function IsValidXmlKey(ByVal rsaKey As String) As Boolean

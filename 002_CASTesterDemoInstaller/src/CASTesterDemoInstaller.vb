@@ -118,7 +118,7 @@ Public Class CASTesterDemoInstaller
                 ClientLicense1.LicenseServers = New String() {strLicenseServer}
                 InstallResult = ClientLicense1.InstallDemo(Ralnorix.MachineLicense.InstallationModes.Admin)
 
-                ' Success and LicenseInstalled leave the exit code at 0. Other results below 100
+                ' NoError and DemoInstallOnPrevRegisteredSystem leave the exit code at 0. Other results below 100
                 ' also leave it at 0, and results of 100 or more are returned as the exit code.
                 Select Case InstallResult
                     Case Ralnorix.MachineLicense.InstallErrorResults.NoError, Ralnorix.MachineLicense.InstallErrorResults.DemoInstallOnPrevRegisteredSystem
